@@ -35,7 +35,7 @@ Partial Public Class Loginscript
     Dim recyclesize As Long
     Dim folderName As String
     Dim Drive As String
-    Dim ProgramName As String = Process.GetCurrentProcess.MainModule.FileName
+    Dim ProgramName As String = Application.ExecutablePath
     ''' <summary>
     ''' If USERFOLDER is unset, this becomes just "\Documents", which Load checks for.
     ''' </summary>

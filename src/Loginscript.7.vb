@@ -360,7 +360,7 @@ Partial Public Class Loginscript
         Dim info As SHQUERYRBINFO
         info.cbSize = Marshal.SizeOf(info)
         Try
-            If SHQueryRecycleBin(Nothing, info) = 0 Then Return info.i64Size
+            If SHQueryRecycleBin("", info) = 0 Then Return info.i64Size
         Catch ex As Exception
             AddDebug("--> ERROR: Recycle Bin " & ex.Message, True)
         End Try

@@ -71,7 +71,7 @@ Partial Public Class Loginscript
         pvariable(6) = "$recyclesize$"
         pvariable(7) = "$desktop$"
         pvariable(8) = "$file$"
-        pvariable(9) = "$folder"
+        pvariable(9) = "$folder$"
         pvariable(10) = "$prevfilesize$"
         pvariable(11) = "$prevfoldersize$"
         pvariable(12) = "$defaultprinter$"
@@ -631,7 +631,7 @@ Partial Public Class Loginscript
                                 AddDebug(Part2, True)
                                 If MAXargsplit = 0 Then
                                     TestText = "IF User not in a Group = '" & LCase(DomainName) & "\" & Part2 & "'"
-                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(Part2))) = False Then
+                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(Part2))) = True Then
                                         TestExists = -1
                                     Else
                                         TestExists = 1

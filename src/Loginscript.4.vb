@@ -160,7 +160,7 @@ Partial Public Class Loginscript
                         Case Else
                             varName2 = ""
                     End Select
-                    strContent = Replace(strContent, "#" & str1 & "#", strReplace, 1, -1, CompareMethod.Binary)
+                    strContent = Replace(strContent, dbvariable(i), strReplace, 1, -1, CompareMethod.Binary)
                 End If
             Next
             On Error GoTo 0

@@ -1333,7 +1333,7 @@ Partial Public Class Loginscript
                                     ' The user name is passed as the argument so that quser
                                     ' reports only this session's line; FindString then picks it
                                     ' out.
-                                    tmpString = RunFileResult("quser", Environment.UserName, False)
+                                    tmpString = RunFileResult(Environment.GetEnvironmentVariable("windir") & "\system32\quser.exe", Environment.UserName, False)
                                     If Len(tmpString) > 0 Then
                                         tmpString = Trim(FindString(tmpString, Environment.UserName))
                                         If Len(tmpString) > 0 Then

@@ -28,20 +28,20 @@ Partial Public Class Loginscript
                 Arguments = FileName
 
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe"
                 Else
                     FileName = "cscript.exe"
                 End If
 
                 scriptfile = Arguments
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo " & Arguments
+                    Arguments = "//NoLogo """ & Arguments & """"
                 End If
                 bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe"
                 Else
                     FileName = "cmd.exe"
                 End If
@@ -53,10 +53,10 @@ Partial Public Class Loginscript
             ElseIf (FileName.Substring(FileName.Length - 4) = ".ps1" Or FileName.Substring(FileName.Length - 5) = ".psm1" Or FileName.Substring(FileName.Length - 5) = ".psd1") And InStr(LCase(FileName), "powershell.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe"
                 Else
                     If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe") Then
-                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe "
+                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe"
                     Else
                         FileName = "powershell.exe"
                     End If
@@ -216,10 +216,10 @@ Partial Public Class Loginscript
         End If
 
         If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
-            psExe = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe "
+            psExe = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe"
         Else
             If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe") Then
-                psExe = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe "
+                psExe = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe"
             Else
                 psExe = "powershell.exe"
             End If
@@ -245,7 +245,7 @@ Partial Public Class Loginscript
                     " " & FiletoRun &
                     " " & "-WindowStyle Hidden" &
                     " " & "-RedirectStandardOutput" &
-                    " " & """" & tempfile & """" & "}"
+                    " " & "'" & tempfile & "'" & "}" & """"
 
         ' The log copy masks the password by replacing the exact quoted SafePass text. It must
         ' match how SafePass is embedded in Arguments above, so change both together. An empty
@@ -367,20 +367,20 @@ Partial Public Class Loginscript
                 Arguments = FileName
 
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe") And InStr(LCase(FileName), "cscript.exe") = 0 Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe"
                 Else
                     FileName = "cscript.exe"
                 End If
 
                 scriptfile = Arguments
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo " & Arguments
+                    Arguments = "//NoLogo """ & Arguments & """"
                 End If
                 bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe"
                 Else
                     FileName = "cmd.exe"
                 End If
@@ -391,10 +391,10 @@ Partial Public Class Loginscript
             ElseIf (FileName.Substring(FileName.Length - 4) = ".ps1" Or FileName.Substring(FileName.Length - 5) = ".psm1" Or FileName.Substring(FileName.Length - 5) = ".psd1") And InStr(LCase(FileName), "powershell.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe"
                 Else
                     If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe") Then
-                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe "
+                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe"
                     Else
                         FileName = "powershell.exe"
                     End If
@@ -510,13 +510,13 @@ Partial Public Class Loginscript
                 Arguments = FileName
 
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cscript.exe"
                 Else
-                    FileName = "cscript.exe "
+                    FileName = "cscript.exe"
                 End If
 
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo " & Arguments
+                    Arguments = "//NoLogo """ & Arguments & """"
                 End If
 
                 bValid = True
@@ -524,7 +524,7 @@ Partial Public Class Loginscript
 
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe"
                 Else
                     FileName = "cmd.exe"
                 End If
@@ -535,10 +535,10 @@ Partial Public Class Loginscript
             ElseIf (FileName.Substring(FileName.Length - 4) = ".ps1" Or FileName.Substring(FileName.Length - 5) = ".psm1" Or FileName.Substring(FileName.Length - 5) = ".psd1") And InStr(LCase(FileName), "powershell.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
-                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe "
+                    FileName = Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe"
                 Else
                     If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe") Then
-                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe "
+                        FileName = Environment.GetEnvironmentVariable("windir") & "\SysWOW64\WindowsPowerShell\v1.0\powershell.exe"
                     Else
                         FileName = "powershell.exe"
                     End If

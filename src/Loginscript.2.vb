@@ -1948,29 +1948,29 @@ Partial Public Class Loginscript
                                         ResetIF()
 
                                     Case Is = "select"
-                                        If Len(Part2) > 0 Then
-                                            DatabaseSelectResult = DatabaseSelect(Part2)
-                                            AddDebug(Part2, True)
+                                        If Len(Part2e) > 0 Then
+                                            DatabaseSelectResult = DatabaseSelect(Part2e)
+                                            AddDebug(Part2e, True)
                                         Else
                                             AddDebug("--> NO ACTION: Missing Correct Command Line Values - FAILED (SQL Select BLANK)", True)
                                         End If
 
                                     Case Is = "ifselect"
                                         lastIfline = LineNumber
-                                        AddDebug(Part2, True)
+                                        AddDebug(Part2e, True)
                                         TestExists = -1
-                                        If Len(Part2) > 0 Then
-                                            If DatabaseSelectResult = Part2 Then TestExists = 1
+                                        If Len(Part2e) > 0 Then
+                                            If DatabaseSelectResult = Part2e Then TestExists = 1
                                         Else
                                             If Len(DatabaseSelectResult) > 0 Then TestExists = 1
                                         End If
 
                                     Case Is = "ifnotselect"
                                         lastIfline = LineNumber
-                                        AddDebug(Part2, True)
+                                        AddDebug(Part2e, True)
                                         TestExists = -1
-                                        If Len(Part2) > 0 Then
-                                            If DatabaseSelectResult <> Part2 Then TestExists = 1
+                                        If Len(Part2e) > 0 Then
+                                            If DatabaseSelectResult <> Part2e Then TestExists = 1
                                         Else
                                             If Len(DatabaseSelectResult) = 0 Then TestExists = 1
                                         End If

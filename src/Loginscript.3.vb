@@ -29,7 +29,25 @@ Partial Public Class Loginscript
     End Function
 
     Private Function DatabaseSelect(strValue)
-        Return strValue
+        'Runs the SQL and returns the first column of the first row as text
+        Dim result As String = ""
+        If DatabaseType = "MSSQL" Then
+            Dim DatasourceString = "Data Source=" & DatabaseServer & " ; Initial Catalog=" & DatabaseName & " ; User ID =" & DatabaseUsername & " ; Password=" & DatabasePassword & " ; Integrated Security=False ;"
+            Try
+                Using connection As New SqlConnection(DatasourceString)
+                    connection.Open()
+                    Using command As New SqlCommand(strValue, connection)
+                        result = Convert.ToString(command.ExecuteScalar())
+                    End Using
+                End Using
+                AddDebug("SQL : " & strValue & " = " & result, True)
+            Catch ex As Exception
+                AddDebug("--> ERROR: Could not read database record", True)
+                AddDebug(strValue, True)
+                AddDebug(ex.Message, True)
+            End Try
+        End If
+        Return result
     End Function
 
     Private Sub DatabaseAddValue(strcolumn, strValue)

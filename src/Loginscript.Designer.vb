@@ -52,6 +52,7 @@ Partial Public Class Loginscript
         Me.Controls.Add(Me.Version)
         Me.Controls.Add(Me.ScriptText)
         Me.Controls.Add(Me.Heading)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         Me.Name = "Loginscript"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Loginscript"

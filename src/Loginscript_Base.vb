@@ -112,7 +112,7 @@ Partial Public Class Loginscript
                 Else
                     If LCase(IFObject) = "recyclebin" Then
                         foldersize = GetRecycleBinCount()
-                        IFType = "recyclebinsize"
+                        IFType = "foldersize"
 
                     ElseIf LCase(IFObject) = "user" Then
 

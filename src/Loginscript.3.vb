@@ -290,7 +290,7 @@ Partial Public Class Loginscript
                 Dim EndData As Integer
                 EndData = InStr(2, Part2, " ")
                 If EndData > 2 Then
-                    Part2e = Trim(Mid(Part2, (EndData + 1), Len(Part2)))
+                    Part2e = Trim(Mid(Part2, (EndData + 1), Len(Part2)) & " " & Part2e)
                     Part2notrim = Mid(Part2, 1, (EndData))
                     Part2 = Trim(Mid(Part2, 1, EndData))
                 End If

@@ -43,4 +43,27 @@ Public Class DatabaseTests
         Assert.Equal("carol|pc3" & vbLf & "dave|pc4" & vbLf, Sqlite(run, "audit", "SELECT * FROM seen"))
     End Sub
 
+    <Fact>
+    Public Sub SelectsAValueAndComparesIt()
+        Dim run As ScriptRun = NewRun(14372)
+        Sqlite(run, "logins", "INSERT INTO visits VALUES ('amy', 'pc1'), ('bob', 'pc2')")
+        Dim log As String = run.Start(String.Join(vbCrLf, {Header(14372),
+            "database select SELECT machine FROM visits WHERE who = 'bob'",
+            "database ifselect pc2", "display same pc2", "database ifselect pc9", "display same pc9",
+            "database ifnotselect pc9", "display differs pc9", "database ifnotselect pc2", "display differs pc2",
+            "database ifselect", "display has a value",
+            "database select SELECT machine FROM visits WHERE who = 'zed'",
+            "database ifselect", "display zed has one", "database ifnotselect", "display zed has none"}))
+
+        Assert.Contains("SQL : SELECT machine FROM visits WHERE who = 'bob' = pc2", log)
+        Assert.Contains("same pc2", log)
+        Assert.DoesNotContain("same pc9", log)
+        Assert.Contains("differs pc9", log)
+        Assert.DoesNotContain("differs pc2", log)
+        Assert.Contains("has a value", log)
+        Assert.Contains("SQL : SELECT machine FROM visits WHERE who = 'zed' = " & vbLf, log)
+        Assert.DoesNotContain("zed has one", log)
+        Assert.Contains("zed has none", log)
+    End Sub
+
 End Class

@@ -85,7 +85,7 @@ Partial Public Class Loginscript
         Dim RowCount As Integer
         If DatabaseType = "MSSQL" Then
             AddDebug("Connection using MSSQL Driver", True)
-            If UBound(DatabaseColumn) > 0 Then
+            If Not (DatabaseColumn Is Nothing) Then
                 SQLCMD = ""
                 SQLValues = ""
                 For pos = 0 To UBound(DatabaseColumn)

@@ -66,4 +66,20 @@ Public Class DatabaseTests
         Assert.Contains("zed has none", log)
     End Sub
 
+    <Fact>
+    Public Sub RowsWithoutFieldsOneFieldOrAWrongPassword()
+        Dim run As ScriptRun = NewRun(14373)
+        Dim log As String = run.Start(String.Join(vbCrLf, {Header(14373),
+            "database addrow", "database field who |solo", "database addrow",
+            "database password ESUDSC", "database resetrow", "database field who |eve", "database addrow",
+            "display done"}))
+
+        Assert.Contains("--> ERROR: Saving Database Record - No Database Columns Defined.", log)
+        Assert.Contains("SQL : INSERT INTO visits ([who]) VALUES (@p0)", log)
+        Assert.Contains("--> ERROR: Could not save database record", log)
+        Assert.Contains("Login failed for user 'loginscript'.", log)
+        Assert.Contains("DISPLAY              done", log)
+        Assert.Equal("solo|" & vbLf, Sqlite(run, "logins", "SELECT * FROM visits"))
+    End Sub
+
 End Class

@@ -1,0 +1,86 @@
+Imports System.Security.Cryptography
+Imports System.Text.RegularExpressions
+
+Public Class ValueTests
+
+    ' C12: the keys and value land in Mono's registry of the run's HOME; ifreg finds a value and
+    ' fails on a missing one.
+    <Fact>
+    Public Sub RegistryKeysAndValuesAreMadeFoundAndDeleted()
+        Dim run As New ScriptRun()
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
+            "hkcu_addsubkey Software\LsTest\Keep", "hkcu_addsubkey Software\LsTest\Gone",
+            "hkcu_setvlaue Software\LsTest ""Colour""|Blue", "hkcu_delsubkey Software\LsTest\Gone",
+            "ifreg Software\LsTest|Colour", "display reg found",
+            "ifreg Software\LsTest|Missing", "display reg missing"}))
+
+        Dim key As String = Path.Combine(run.Home, ".mono/registry/CurrentUser/software/lstest")
+        Assert.Contains(">Blue</value>", File.ReadAllText(Path.Combine(key, "values.xml")))
+        Assert.True(Directory.Exists(Path.Combine(key, "keep")))
+        Assert.False(Directory.Exists(Path.Combine(key, "gone")))
+        Assert.Contains("reg found", log)
+        Assert.DoesNotContain("reg missing", log)
+    End Sub
+
+    ' C13: uservar1-5 set, ifuservar1-5 test them, %uservarN% shows them; a uservar after a
+    ' failed IF keeps its value.
+    <Fact>
+    Public Sub UserVariablesAreSetTestedAndShown()
+        Dim lines As New List(Of String) From {"debug true"}
+        For n = 1 To 5
+            lines.Add("uservar" & n & " value" & n)
+        Next
+        For n = 1 To 5
+            lines.Add("ifuservar" & n & " value" & n)
+            lines.Add("display v" & n & "=%uservar" & n & "%")
+        Next
+        lines.AddRange({"ifuservar1 other", "uservar2 changed", "display v2 still %uservar2%"})
+        Dim log As String = New ScriptRun().Start(String.Join(vbCrLf, lines))
+
+        For n = 1 To 5
+            Assert.Contains("v" & n & "=value" & n, log)
+        Next
+        Assert.Contains("v2 still value2", log)
+    End Sub
+
+    ' C14 and C26: %NAME% from the environment and (session names) from HKCU\Volatile
+    ' Environment, every #name# and $name$; encrypt shows the encoded password.
+    <Fact>
+    Public Sub PlaceholdersAreReplacedAndEncryptShowsTheEncodedText()
+        Dim run As New ScriptRun()
+        Directory.CreateDirectory(run.Folder)
+        File.WriteAllText(run.Folder & "/a.txt", "abc")
+        run.Environment("MYVAR") = "mine"
+        run.Environment("LOGONSERVER") = "\\ENVDC"
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
+            "mkdir " & run.Folder & "/made", "getfilesize " & run.Folder & "/a.txt",
+            "display p $documents$ $downloads$ $pictures$ $favourites$ $filesize$ $foldersize$ $recyclesize$ $desktop$ $file$ $folder$ $prevfilesize$ $prevfoldersize$ [$defaultprinter$]",
+            "display e %username% %computername% %userprofile% %appdata% %myvar% [%logonserver%]",
+            "display t=#time# d=#date# u=#username# l=#longdate# lt=#longtime# dm=#domain# dt=#datetime# fn=#fullusername# i=#idle# c=#clientname# utc=#datetimeutc# z=#timezone#",
+            "encrypt secret"}))
+
+        Dim h As String = run.Home
+        Assert.Contains("p " & h & "\Documents " & h & "\Downloads " & h & "\Pictures " & h & "\Favourites 3 B 0 B 0 B " & h & "\Desktop " & run.Folder & "/a.txt " & run.Folder & "/made 0 B 0 B []", log)
+        Assert.Contains("e " & Environment.UserName & " " & UCase(Environment.MachineName) & " " & h & " " & h & "/AppData/Roaming mine []", log)
+        Assert.Matches("t=\d\d?:\d\d[^=]* d=" & Regex.Escape(Date.Now.ToShortDateString) & " u=" & Environment.UserName &
+            " l=" & Regex.Escape(Date.Now.ToLongDateString) & " lt=\d\d?:\d\d:\d\d[^=]* dm=\S+ dt=\d{4}/\d\d/\d\d \d\d:\d\d:\d\d \S+ fn=\S+ i=0 c= utc=\d{4}-\d\d-\d\d \d\d:\d\d:\d\d z=UTC[+-]\d\d:\d\d", log)
+        Assert.Contains("Encrypted/Decrypted String secret is ESUDSB", log)
+    End Sub
+
+    ' C27: CreateSecurePassword is Triple DES keyed by SHA256 and MD5 of the password, Base64.
+    <Fact>
+    Public Sub SecurePasswordIsTripleDesKeyedByHashesOfThePassword()
+        Using form As New Global.Loginscript.Loginscript()
+            Dim encoded As String = CStr(form.CreateSecurePassword("secret"))
+            Dim key As Byte() = Text.Encoding.Unicode.GetBytes("secret")
+            Using des As New TripleDESCryptoServiceProvider()
+                des.Key = SHA256.Create().ComputeHash(key).Take(24).ToArray()
+                des.IV = MD5.Create().ComputeHash(key).Take(8).ToArray()
+                Dim data As Byte() = Convert.FromBase64String(encoded)
+                Assert.Equal("secret", Text.Encoding.Unicode.GetString(des.CreateDecryptor().TransformFinalBlock(data, 0, data.Length)))
+            End Using
+            Assert.True(CBool(form.ValidateSecurePassword("secret")))
+        End Using
+    End Sub
+
+End Class

@@ -253,7 +253,7 @@ Partial Public Class Loginscript
     Private Function CreateMD5Sum(ByVal strFileName As String) As String
         LastMD5Hash = ""
         Try
-            Using hasher As MD5 = MD5.Create(), stream As FileStream = File.OpenRead(strFileName)
+            Using hasher As MD5 = MD5.Create(), stream As FileStream = IO.File.OpenRead(strFileName)
                 LastMD5Hash = BitConverter.ToString(hasher.ComputeHash(stream)).Replace("-", "")
             End Using
         Catch

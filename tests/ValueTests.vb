@@ -3,6 +3,36 @@ Imports System.Text.RegularExpressions
 
 Public Class ValueTests
 
+    ' C11: getmd5, ifmd5 and ifnotmd5 with a #hash and with a second file; a file that cannot be
+    ' hashed never counts as equal nor, with a #hash, as different.
+    <Fact>
+    Public Sub Md5HashesCompareWithAHashOrAFile()
+        Dim run As New ScriptRun()
+        Directory.CreateDirectory(run.Folder)
+        Dim a As String = run.Folder & "/a.txt", b As String = run.Folder & "/b.txt", c As String = run.Folder & "/c.txt", none As String = run.Folder & "/none.txt"
+        File.WriteAllText(a, "abc")
+        File.WriteAllText(b, "abc")
+        File.WriteAllText(c, "xyz")
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "getmd5 " & a,
+            "ifmd5 " & a & " ""#900150983cd24fb0d6963f7d28e17f72""", "display hash same",
+            "ifmd5 " & a & " ""#00""", "display hash wrong",
+            "ifnotmd5 " & a & " ""#00""", "display hash differs",
+            "ifmd5 """ & a & """ """ & b & """", "display file same",
+            "ifnotmd5 """ & a & """ """ & c & """", "display file differs",
+            "ifnotmd5 " & none & " ""#00""", "display none differs",
+            "ifmd5 """ & none & """ """ & none & """", "display none same"}))
+
+        Assert.Contains("MD5 Hash: 900150983CD24FB0D6963F7D28E17F72", log)
+        Assert.Contains("#900150983CD24FB0D6963F7D28E17F72 #900150983CD24FB0D6963F7D28E17F72 - OK", log)
+        Assert.Contains(a & " " & b & " #900150983CD24FB0D6963F7D28E17F72 - OK", log)
+        For Each shown In {"hash same", "hash differs", "file same", "file differs"}
+            Assert.Contains(shown, log)
+        Next
+        For Each skipped In {"hash wrong", "none differs", "none same"}
+            Assert.DoesNotContain(skipped, log)
+        Next
+    End Sub
+
     ' C12: the keys and value land in Mono's registry of the run's HOME; ifreg finds a value and
     ' fails on a missing one.
     <Fact>

@@ -1713,7 +1713,7 @@ Partial Public Class Loginscript
                                         AddText(Part3)
                                     Else
                                         AddDebug("Ping Server " & Part2 & " - FAILED", True)
-                                        TestExists = 0
+                                        TestExists = -1
                                     End If
                                 Else
                                     AddDebug("--> ERROR: No Server Name", True)
@@ -1730,7 +1730,7 @@ Partial Public Class Loginscript
                                         AddText(Part3)
                                     Else
                                         AddDebug("NOT Ping Server " & Part2 & " - FAILED", True)
-                                        TestExists = 0
+                                        TestExists = -1
                                     End If
                                 Else
                                     AddDebug("--> ERROR: No Server Name", True)

@@ -97,6 +97,23 @@ Public Class ValueTests
         Assert.Contains("Encrypted/Decrypted String secret is ESUDSB", log)
     End Sub
 
+    ' C19: a real ping of this machine and of a name that does not resolve; a failed test skips
+    ' the next command.
+    <Fact>
+    Public Sub IfServerPingsTheServer()
+        Dim host As String = LCase(Environment.MachineName)
+        Dim log As String = New ScriptRun().Start(String.Join(vbCrLf, {"debug true",
+            "ifserver " & host, "display host up", "ifserver no-such-host.invalid", "display bad up",
+            "ifnotserver no-such-host.invalid", "display bad down", "ifnotserver " & host, "display host down"}))
+
+        Assert.Contains("Ping Server " & host & " - OK", log)
+        Assert.Contains("NOT Ping Server no-such-host.invalid - OK", log)
+        Assert.Contains("host up", log)
+        Assert.Contains("bad down", log)
+        Assert.DoesNotContain("bad up", log)
+        Assert.DoesNotContain("host down", log)
+    End Sub
+
     ' C27: CreateSecurePassword is Triple DES keyed by SHA256 and MD5 of the password, Base64.
     <Fact>
     Public Sub SecurePasswordIsTripleDesKeyedByHashesOfThePassword()

@@ -326,6 +326,8 @@ Partial Public Class Loginscript
             Chr(39) + "(.*?)" + Chr(39) + "|" +
             "(" + Chr(92) + Chr(60) + Chr(92) + Chr(62) + ")|" +
             "(" + Chr(92) + Chr(38) + ")|" +
+            "(" + Chr(92) + Chr(62) + Chr(92) + Chr(61) + ")|" +
+            "(" + Chr(92) + Chr(60) + Chr(92) + Chr(61) + ")|" +
             "(" + Chr(92) + Chr(62) + ")|" +
             "(" + Chr(92) + Chr(60) + ")|" +
             "(" + Chr(92) + Chr(33) + Chr(92) + Chr(61) + ")|" +

@@ -35,6 +35,12 @@ Public Class ConditionTests
     End Sub
 
     <Fact>
+    Public Sub IfComparesWithGreaterOrEqualAndLessOrEqual()
+        Check({"if 9 >= 9", "display Yes1", "if 9 <= 10", "display Yes2", "if 10 <= 9", "display Not1",
+               "if 9 >= 10", "display Not2"}, {"Yes1", "Yes2"}, {"Not1", "Not2"})
+    End Sub
+
+    <Fact>
     Public Sub IfcompareIfgreaterAndIfless()
         Check({"ifcompare 10 ""9"" | >", "ifgreater 10 ""9""", "ifless 10 ""9""", "mkdir ""@\made""", "ifgreater 10"},
               {"IFCOMPARE            10 > ""9"" - OK", "IFGREATER            Size 10 is Greater Than ""9"" - OK",

@@ -55,10 +55,13 @@ Partial Public Class Loginscript
 
     ''' <summary>
     ''' Compares two values with =, &lt;&gt;, !=, &gt;, &lt;, &gt;= or &lt;=. Two numbers compare as
-    ''' numbers, anything else as text. An unknown operator gives False.
+    ''' numbers, anything else as text. An unknown operator gives False. A value in quotes, as
+    ''' the commands take their second value, is compared without them.
     ''' </summary>
     Public Function ifcompare(ByVal Value1 As Object, ByVal Value2 As Object, ByVal Operation As String) As Boolean
         Dim result As Integer
+        Value1 = Prune(CStr(Value1), """'")
+        Value2 = Prune(CStr(Value2), """'")
         If IsNumeric(Value1) And IsNumeric(Value2) Then
             result = CDbl(Value1).CompareTo(CDbl(Value2))
         Else

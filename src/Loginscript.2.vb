@@ -660,6 +660,8 @@ Partial Public Class Loginscript
 
                             Case Is = "copyupdatefile"
                                 If TestExists = 0 Or TestExists = 1 Then
+                                    Part2 = Prune(Part2, """")
+                                    Part2e = Prune(Part2e, """")
                                     If My.Computer.FileSystem.FileExists(Part2) = True Then
                                         ' The flag is raised only for the duration of the copy and
                                         ' lowered straight after.

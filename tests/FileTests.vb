@@ -34,6 +34,23 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub WritesAndUpdatesTextFiles()
+        ' addtofileafter a second time adds nothing: the text is in the file already.
+        Check({"newfile ""@\n.txt""", "appendfile ""@\n.txt"" ""one two three""", "appendfile ""@\n.txt""",
+               "updatefile ""@\n.txt"" ""two""|""2""", "updatefile ""@\none.txt"" ""x""|""y""",
+               "addtofileafter ""@\n.txt"" ""2""|""+""", "addtofileafter ""@\n.txt"" ""2""|""+""",
+               "addtofilebefore ""@\n.txt"" ""three""|""3=""", "copyupdatefile ""@\tmpl.txt"" ""@\out.txt""",
+               "copyupdatefile ""@\no.txt"" ""@\out2.txt"""},
+              {"New File @\n.txt - OK", "Append File 'one two three' to @\n.txt - OK", "--> ERROR: No File Name, Text",
+               "@\n.txt Replaced Text 'two' WITH '2' - OK", "@\none.txt Text 'x' - NOT FOUND",
+               "Text '+' to File @\n.txt AFTER '2' - OK", "Text '+' to File @\n.txt AFTER 2 - FAILED",
+               "Text '3=' to File @\n.txt BEFORE 'three' - OK", "Copying @\tmpl.txt to @\out.txt - OK",
+               "Source File @\no.txt does not Exist - FAILED"})
+        Assert.Equal("one 2+ 3=three" & Environment.NewLine, Text("n.txt"))
+        Assert.Equal("user=" & Environment.UserName, Text("out.txt"))
+    End Sub
+
+    <Fact>
     Public Sub CopiesFilesAndFolders()
         ' copyfile's three destination forms: a bare name (beside the source), a folder, a file path.
         Check({"copyfile ""@\src\t.txt"" ""u.txt""", "copyfile ""@\src\t.txt"" ""@\dst""",

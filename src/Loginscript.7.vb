@@ -24,7 +24,7 @@ Partial Public Class Loginscript
         settings.color = ""
         If My.Computer.FileSystem.FileExists(strFileName) Then
             Try
-                For Each line As String In File.ReadAllLines(strFileName)
+                For Each line As String In IO.File.ReadAllLines(strFileName)
                     pos = InStr(line, "=")
                     If pos > 1 Then
                         value = Trim(Mid(line, pos + 1))

@@ -28,4 +28,103 @@ Public Class ProgramTests
         File.Delete(cfg)
     End Sub
 
+    ' hide and debug (debug.txt in the profile) are read; 1500 ends the pause, 999 is too small to count.
+    <Fact>
+    Public Sub SwitchesHideDebugAndTimeout()
+        Dim run As New ScriptRun()
+        Dim log As String = run.Start("debug true" & vbCrLf & "pause 3" & vbCrLf & "display never", "nodomain hide debug 1500 999")
+        Assert.Contains("PAUSE                3 Secs", log)
+        Assert.Contains("Script Timed Out After 1.5 secs", log)
+        Assert.DoesNotContain("never", log)
+        Dim debug As String = File.ReadAllText(Path.Combine(run.Home, "debug.txt"))
+        Assert.Contains("hideapp            :True", debug)
+        Assert.Contains("timeout            :1500", debug)
+        Assert.Matches("greeting           :(Morning|Afternoon|Evening)", debug)
+    End Sub
+
+    ' logfilepath from the cfg moves the log, debug true starts it afresh, logfile moves it on.
+    <Fact>
+    Public Sub LogFollowsCfgAndLogfile()
+        Dim run As New ScriptRun()
+        Dim first As String = Path.Combine(run.Folder, "logs", "Loginscript.log"), second As String = Path.Combine(run.Folder, "second.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(first))
+        File.WriteAllText(first, "old run")
+        Directory.CreateDirectory(run.Dir)
+        File.WriteAllText(Path.Combine(run.Dir, "Loginscript.cfg"), "logfilepath=" & Path.GetDirectoryName(first))
+        Assert.Equal("", run.Start(String.Join(vbCrLf, {"debug true", "display first", "logfile " & second, "logfile " & second, "display second"})))
+        Dim log As String = File.ReadAllText(first)
+        Assert.Contains("DISPLAY              first", log)
+        log = File.ReadAllText(second)
+        Assert.Contains(second & " - OK", log)
+        Assert.Contains("DISPLAY              second", log)
+    End Sub
+
+    ' Loginscript.env replaces the placeholder list: only uservars listed there are filled in.
+    <Fact>
+    Public Sub EnvFileListsTheUservarPlaceholders()
+        Dim run As New ScriptRun()
+        Directory.CreateDirectory(run.Dir)
+        File.WriteAllText(Path.Combine(run.Dir, "Loginscript.env"), "%uservar2%" & vbCrLf & "uservar1" & vbCrLf)
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "uservar1 A", "uservar2 B", "display [%uservar1%][%uservar2%]"}))
+        Assert.Contains("DISPLAY              [][B]", log)
+    End Sub
+
+    <Fact>
+    Public Sub ShowTextCommandsLogTheirText()
+        Dim run As New ScriptRun()
+        Dim shown As String = Path.Combine(run.Folder, "show.txt")
+        Directory.CreateDirectory(run.Folder)
+        File.WriteAllText(shown, "line one" & Environment.NewLine & Environment.NewLine & "  line two")
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "heading Welcome all", "display Hello there | not logged",
+            "greeting hi", "font Arial 11", "headingfont Arial", "displayfile """ & shown & """ noblanks", "displayfile"}))
+        Assert.Contains("HEADING              Welcome all", log)
+        Assert.Contains("DISPLAY              Hello there " & vbCrLf, log.Replace(vbLf, vbCrLf))
+        Assert.DoesNotContain("not logged", log)
+        Assert.Contains("GREETING             hi", log)
+        Assert.Contains("FONT                 Arial 11", log)
+        Assert.Contains("HEADINGFONT          Arial", log)
+        Assert.Contains("DISPLAYFILE          " & shown, log)
+        Assert.Contains(" line one", log)
+        Assert.Contains("   line two", log)
+        Assert.Contains("--> ERROR: No FileName", log)
+    End Sub
+
+    <Fact>
+    Public Sub FlowCommandsSkipCommentAndEnd()
+        Dim run As New ScriptRun()
+        Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "if 1 = 2", "", "display skipped", "display run1",
+            "if 1 = 2 then", "display skipped", "endif", "if 2 = 2 {", "display run2", "}", "if 1 = 2", "rem cancel", "display run3",
+            "'quoted", "//slashed", "if 1 = 2", "pause 5", "stopifmachine NOTTHISPC", "if 1 = 2", "end",
+            "stopifmachine " & Environment.MachineName, "display never", "end"}))
+        Assert.Contains("IF                   1 = 2 - FALSE", log)
+        Assert.DoesNotContain("skipped", log)
+        Assert.Contains("run1", log)
+        Assert.Contains("ENDIF                (6)", log)
+        Assert.Contains("run2", log)
+        Assert.Contains("}                    (9)", log)
+        Assert.Contains("REM                  WARNING:  'IF' logic cancelled! Will not apply to next command!", log)
+        Assert.Contains("run3", log)
+        Assert.DoesNotContain("5 Secs", log)
+        Assert.Contains("STOPIFMACHINE        NOTTHISPC", log)
+        Assert.DoesNotContain("Force Script", log)
+        Assert.DoesNotContain("never", log)
+    End Sub
+
+    ' Each file links to a fifo a writer opens every 0.3 s: copyfiles runs long, with DoEvents
+    ' between files, so the timer ticks while the long-time function runs.
+    <Fact>
+    Public Sub IncreaseTimeoutSetsTheTicksALongCopyMayTake()
+        Dim run As New ScriptRun()
+        Dim src As String = Path.Combine(run.Folder, "src"), dst As String = Path.Combine(run.Folder, "dst"), pipe As String = Path.Combine(run.Folder, "pipe")
+        Directory.CreateDirectory(dst)
+        Directory.CreateDirectory(src)
+        Process.Start("bash", "-c 'mkfifo " & pipe & " && for i in $(seq 40); do ln -s " & pipe & " " & src & "/f$i; done'").WaitForExit()
+        Using writer As Process = Process.Start("bash", "-c 'while :; do sleep 0.3; : > " & pipe & "; done'")
+            Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "increasetimeout 2", "increasetimeout 12",
+                "copyfiles """ & src & """ """ & dst & """"}), "nodomain 1001")
+            writer.Kill()
+            Assert.Contains("COPYFILE or FOLDERSIZE Function Timed Out After 3 Retries of 1.001 secs", log)
+        End Using
+    End Sub
+
 End Class

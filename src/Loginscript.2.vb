@@ -260,9 +260,9 @@ Partial Public Class Loginscript
                                 ' leaves DebugFile as it was.
                                 If LCase(Part2) = "true" Then
                                     If My.Computer.FileSystem.DirectoryExists(logfilepath) = True Then
+                                        DebugFile = True
                                         AddDebug("Script Engine " & AppVersion & " Started. " & Date.Now.ToString("yyyy/MM/dd") & " for " & UCase(Environment.UserName) & " on " & MachineName, False)
                                         AddDebug("Using " & inifile, True)
-                                        DebugFile = True
                                     Else
                                         ' With no log folder the error goes to the screen, and
                                         ' logging stays off.

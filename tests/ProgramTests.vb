@@ -53,6 +53,7 @@ Public Class ProgramTests
         File.WriteAllText(Path.Combine(run.Dir, "Loginscript.cfg"), "logfilepath=" & Path.GetDirectoryName(first))
         Assert.Equal("", run.Start(String.Join(vbCrLf, {"debug true", "display first", "logfile " & second, "logfile " & second, "display second"})))
         Dim log As String = File.ReadAllText(first)
+        Assert.DoesNotContain("old run", log)
         Assert.Contains("DISPLAY              first", log)
         log = File.ReadAllText(second)
         Assert.Contains(second & " - OK", log)

@@ -1148,9 +1148,9 @@ Partial Public Class Loginscript
                                         ' Until PreDebugText is empty, messages are queued there
                                         ' instead of being written straight away.
                                         If Len(PreDebugText) = 0 Then
-                                            AddDebug("Setting LogFile to " & LogFile & " - OK", True)
+                                            AddDebug("Setting LogFile to " & Part2 & " - OK", True)
                                         Else
-                                            PreDebugText &= "Setting LogFile to " & LogFile & " - OK" & vbCrLf
+                                            PreDebugText &= "Setting LogFile to " & Part2 & " - OK" & vbCrLf
                                         End If
                                         LogFile = Part2
                                         CreateLogFile()

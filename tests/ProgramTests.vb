@@ -55,6 +55,7 @@ Public Class ProgramTests
         Dim log As String = File.ReadAllText(first)
         Assert.DoesNotContain("old run", log)
         Assert.Contains("DISPLAY              first", log)
+        Assert.Contains("LOGFILE              Setting LogFile to " & second & " - OK", log)
         log = File.ReadAllText(second)
         Assert.Contains(second & " - OK", log)
         Assert.Contains("DISPLAY              second", log)

@@ -365,7 +365,7 @@ Partial Public Class Loginscript
             If Mid(Trim(Part1), 1, 1) = "'" Then
                 Part1 = "'"
             End If
-            If Len(Part2) > 1 Then
+            If Len(Part1) > 1 Then
                 If Mid(Part1, 1, 2) = "//" Then
                     Part2 = Mid(Part1, 3, Len(Part1))
                     Part2notrim = Mid(Part1, 3, Len(Part1))

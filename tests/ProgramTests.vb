@@ -106,6 +106,7 @@ Public Class ProgramTests
         Assert.Contains("}                    (9)", log)
         Assert.Contains("REM                  WARNING:  'IF' logic cancelled! Will not apply to next command!", log)
         Assert.Contains("run3", log)
+        Assert.DoesNotContain("Command Unknown", log)
         Assert.DoesNotContain("5 Secs", log)
         Assert.Contains("STOPIFMACHINE        NOTTHISPC", log)
         Assert.DoesNotContain("Force Script", log)

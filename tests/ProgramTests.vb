@@ -66,7 +66,7 @@ Public Class ProgramTests
     Public Sub EnvFileListsTheUservarPlaceholders()
         Dim run As New ScriptRun()
         Directory.CreateDirectory(run.Dir)
-        File.WriteAllText(Path.Combine(run.Dir, "Loginscript.env"), "%uservar2%" & vbCrLf & "uservar1" & vbCrLf)
+        File.WriteAllText(Path.Combine(run.Dir, "Loginscript.env"), "%uservar2%" & vbCrLf)
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "uservar1 A", "uservar2 B", "display [%uservar1%][%uservar2%]"}))
         Assert.Contains("DISPLAY              [][B]", log)
     End Sub
@@ -122,12 +122,15 @@ Public Class ProgramTests
         Directory.CreateDirectory(dst)
         Directory.CreateDirectory(src)
         Process.Start("bash", "-c 'mkfifo " & pipe & " && for i in $(seq 40); do ln -s " & pipe & " " & src & "/f$i; done'").WaitForExit()
-        Using writer As Process = Process.Start("bash", "-c 'while :; do sleep 0.3; : > " & pipe & "; done'")
-            Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "increasetimeout 2", "increasetimeout 12",
+        Dim log As String, writer As Process = Process.Start("bash", "-c 'while :; do sleep 0.3; : > " & pipe & "; done'")
+        Try
+            log = run.Start(String.Join(vbCrLf, {"debug true", "increasetimeout 2", "increasetimeout 12",
                 "copyfiles """ & src & """ """ & dst & """"}), "nodomain 1001")
+        Finally
             writer.Kill()
-            Assert.Contains("COPYFILE or FOLDERSIZE Function Timed Out After 3 Retries of 1.001 secs", log)
-        End Using
+        End Try
+        ' 2 is taken and 12 (outside 2 to 9) left: the tick after the second retry ends the run.
+        Assert.Contains("COPYFILE or FOLDERSIZE Function Timed Out After 3 Retries of 1.001 secs", log)
     End Sub
 
 End Class

@@ -260,9 +260,9 @@ Partial Public Class Loginscript
                                 ' leaves DebugFile as it was.
                                 If LCase(Part2) = "true" Then
                                     If My.Computer.FileSystem.DirectoryExists(logfilepath) = True Then
+                                        DebugFile = True
                                         AddDebug("Script Engine " & AppVersion & " Started. " & Date.Now.ToString("yyyy/MM/dd") & " for " & UCase(Environment.UserName) & " on " & MachineName, False)
                                         AddDebug("Using " & inifile, True)
-                                        DebugFile = True
                                     Else
                                         ' With no log folder the error goes to the screen, and
                                         ' logging stays off.
@@ -1150,9 +1150,9 @@ Partial Public Class Loginscript
                                         ' Until PreDebugText is empty, messages are queued there
                                         ' instead of being written straight away.
                                         If Len(PreDebugText) = 0 Then
-                                            AddDebug("Setting LogFile to " & LogFile & " - OK", True)
+                                            AddDebug("Setting LogFile to " & Part2 & " - OK", True)
                                         Else
-                                            PreDebugText &= "Setting LogFile to " & LogFile & " - OK" & vbCrLf
+                                            PreDebugText &= "Setting LogFile to " & Part2 & " - OK" & vbCrLf
                                         End If
                                         LogFile = Part2
                                         CreateLogFile()

@@ -106,7 +106,6 @@ Partial Public Class Loginscript
             For i = 0 To pvar
                 loc = InStr(strContent, dbvariable(i))
                 If loc > 0 Then
-                    str1 = Extract(strContent, "#")
                     varName = Prune(dbvariable(i), "#")
                     strReplace = ""
 

@@ -228,7 +228,7 @@ Partial Public Class Loginscript
                 End If
             End If
 
-            If UCase(Part1) = "IF" Then
+            If UCase(Part1) = "IF" Or UCase(Part1) = "IFNOT" Then
                 If Len(Part2) And Not IFEnabled Then
                     Part2 = Part2notrim
                     Exit Sub

@@ -28,10 +28,11 @@ Public Class ConditionTests
                "if ""@\a.txt"" notcontains ""world""", "display Not1",
                "if ""@\a.txt"" = 11", "display Yes4", "if ""@\sub"" = 10", "display Yes5",
                "if 10 > 9", "display Yes6", "if ""b"" <> ""b""", "display Not2",
-               "ifnot abc = abd", "display Yes7",
+               "ifnot abc = abd", "display Yes7", "ifnot ""@\a.txt"" exists", "display Not3",
+               "ifnot ""abc"" = ""abc""", "display Not4",
                "if ""@\none.txt"" exists", "mkdir ""@\made"""},
               {"Yes1", "Yes2", "Yes3", "Yes4", "Yes5", "Yes6", "Yes7", "MKDIR                --> NO ACTION:  - FAILED"},
-              {"Not1", "Not2"})
+              {"Not1", "Not2", "Not3", "Not4"})
     End Sub
 
     <Fact>

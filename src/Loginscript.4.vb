@@ -63,6 +63,7 @@ Partial Public Class Loginscript
                     Else
                         bFound = False
                     End If
+                    If bFound Then Exit For
                 Next
             Loop Until bFound = False
             On Error GoTo 0

@@ -64,13 +64,14 @@ Public Class ValueTests
             lines.Add("ifuservar" & n & " value" & n)
             lines.Add("display v" & n & "=%uservar" & n & "%")
         Next
-        lines.AddRange({"ifuservar1 other", "uservar2 changed", "display v2 still %uservar2%"})
+        lines.AddRange({"ifuservar1 other", "uservar2 changed", "display v2 still %uservar2%", "display twice=%uservar1%-%uservar1%"})
         Dim log As String = New ScriptRun().Start(String.Join(vbCrLf, lines))
 
         For n = 1 To 5
             Assert.Contains("v" & n & "=value" & n, log)
         Next
         Assert.Contains("v2 still value2", log)
+        Assert.Contains("twice=value1-value1", log)
     End Sub
 
     ' C14 and C26: %NAME% from the environment and (session names) from HKCU\Volatile

@@ -75,6 +75,13 @@ Partial Public Class Loginscript
         pvariable(10) = "$prevfilesize$"
         pvariable(11) = "$prevfoldersize$"
         pvariable(12) = "$defaultprinter$"
+        pvariable(13) = "$music$"
+        pvariable(14) = "$videos$"
+        pvariable(15) = "$contacts$"
+        pvariable(16) = "$downloadssize$"
+        pvariable(17) = "$desktopsize$"
+        pvariable(18) = "$documentssize$"
+        pvariable(19) = "$picturessize$"
 
         ' Slots 1 to 5 match uservar1 to uservar5; slot 0 is not used.
         For uservariable = 1 To 5

@@ -49,7 +49,7 @@ Partial Public Class Loginscript
     Dim timeout As Integer = 30000
     Dim envariable(10) As String
     Dim dbvariable(11) As String
-    Dim pvariable(12) As String
+    Dim pvariable(19) As String
     Dim uservar(5) As String
     Dim curdir As String = My.Computer.FileSystem.CurrentDirectory
     Dim success As Boolean

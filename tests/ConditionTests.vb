@@ -72,9 +72,10 @@ Public Class ConditionTests
         ' The one-argument forms compare the size the get command found; the exclusion applies to
         ' the next measure.
         Check({"getfilesize ""@\a.txt""", "iffilesize 10", "iflessfilesize 10", "getfoldersize ""@\sub""",
-               "iffoldersize 10", "foldersizeexclude .dat", "getfoldersize ""@\sub""", "iffoldersize 15", "getfilesize"},
+               "display sizes $downloadssize$ $desktopsize$ $documentssize$ $picturessize$", "iffoldersize 10",
+               "foldersizeexclude .dat", "getfoldersize ""@\sub""", "iffoldersize 15", "getfilesize"},
               {"Found Size of File @\a.txt is 11 B", "a.txt Size 11 B  is Greater Than 10 - OK",
-               "Size 11 B is Less Than 10 - FAILED", "Found Size of Folder @\sub is 10 B",
+               "Size 11 B is Less Than 10 - FAILED", "Found Size of Folder @\sub is 10 B", "sizes 10 B 10 B 10 B 10 B",
                "Folder Size 10 B is Greater Than 10 - FAILED", "Found Size of Folder @\sub is 20 B",
                "Folder Size 20 B is Greater Than  15 - OK",
                "GETFILESIZE          --> NO ACTION: Missing Correct Command Line Values - FAILED"})

@@ -86,12 +86,14 @@ Public Class ValueTests
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
             "mkdir " & run.Folder & "/made", "getfilesize " & run.Folder & "/a.txt",
             "display p $documents$ $downloads$ $pictures$ $favourites$ $filesize$ $foldersize$ $recyclesize$ $desktop$ $file$ $folder$ $prevfilesize$ $prevfoldersize$ [$defaultprinter$]",
+            "display f $music$ $videos$ $contacts$",
             "display e %username% %computername% %userprofile% %appdata% %myvar% [%logonserver%]",
             "display t=#time# d=#date# u=#username# l=#longdate# lt=#longtime# dm=#domain# dt=#datetime# fn=#fullusername# i=#idle# c=#clientname# utc=#datetimeutc# z=#timezone#",
             "encrypt secret"}))
 
         Dim h As String = run.Home
         Assert.Contains("p " & h & "\Documents " & h & "\Downloads " & h & "\Pictures " & h & "\Favourites 3 B 0 B 0 B " & h & "\Desktop " & run.Folder & "/a.txt " & run.Folder & "/made 0 B 0 B []", log)
+        Assert.Contains("f " & h & "\Music " & h & "\Videos " & h & "\Contacts", log)
         Assert.Contains("e " & Environment.UserName & " " & UCase(Environment.MachineName) & " " & h & " " & h & "/AppData/Roaming mine []", log)
         Assert.Matches("t=\d\d?:\d\d[^=]* d=" & Regex.Escape(Date.Now.ToShortDateString) & " u=" & Environment.UserName &
             " l=" & Regex.Escape(Date.Now.ToLongDateString) & " lt=\d\d?:\d\d:\d\d[^=]* dm=\S+ dt=\d{4}/\d\d/\d\d \d\d:\d\d:\d\d \S+ fn=\S+ i=0 c= utc=\d{4}-\d\d-\d\d \d\d:\d\d:\d\d z=UTC[+-]\d\d:\d\d", log)

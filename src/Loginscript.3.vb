@@ -297,7 +297,7 @@ Partial Public Class Loginscript
             End If
 
             Select Case LCase(Part1)
-                Case "updatefile", "run", ",runas", "runapp", "iffilesize", "getfilesize", "getfoldersize", "iffile", "ifnotfile", "newfile", "delfile", "appendfile", "mkdir", "rmdir", "ifnotdirectory", "ifdirectory", "checkfile", "ifcheckfile", "copyfile", "addtofilebefore", "addtofileafter", "cd", "ifserver", "ifnotserver", "copyfolder", "copydirectory"
+                Case "updatefile", "run", ",runas", "runapp", "iffilesize", "iflessfilesize", "getfilesize", "getfoldersize", "iffoldersize", "iffile", "ifnotfile", "newfile", "delfile", "appendfile", "mkdir", "rmdir", "ifnotdirectory", "ifdirectory", "checkfile", "ifcheckfile", "copyfile", "addtofilebefore", "addtofileafter", "cd", "ifserver", "ifnotserver", "copyfolder", "copydirectory"
                     If Len(Part2) > 0 Then
 
                         'DO NOT CHANGE !!!

@@ -53,9 +53,9 @@ Public Class ConditionTests
     <Fact>
     Public Sub QuotedNumbersCompareAsNumbers()
         Check({"ifless 9 ""10""", "ifgreater 5 ""10""", "ifcompare abc ""abc"" | =",
-               "iflessfilesize @\a.txt ""100""", "iffoldersize @\sub ""15"""},
+               "iflessfilesize ""@\a.txt"" ""100""", "iffoldersize ""@\sub"" ""15"""},
               {"Size 9 is Less Than ""10"" - OK", "Size 5 is Greater Than ""10"" - FAILED", "abc = ""abc"" - OK",
-               "a.txt Size 11 B is Less Than ""100"" - OK", "Folder Size 10 B is Greater Than ""15"" - FAILED"})
+               "a.txt Size 11 B is Less Than 100 - OK", "Folder Size 10 B is Greater Than 15 - FAILED"})
     End Sub
 
     <Fact>

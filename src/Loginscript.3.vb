@@ -219,7 +219,7 @@ Partial Public Class Loginscript
             End If
 
             If InStr(Part2, "OU=") = 0 And InStr(Part2, "DC=") = 0 Then
-                If Not Mid(Part2, 1, 1) = Chr(34) And Not Mid(Part2, Len(Part2), 1) = Chr(34) Then
+                If Not Mid(Part2, 1, 1) = Chr(34) And Not Strings.Right(Part2, 1) = Chr(34) Then
 
                     If InStr(Part2, ",") <> 0 Then 'Data contains a comma
                         argsplit = Part2.Split(",")

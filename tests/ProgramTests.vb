@@ -95,7 +95,7 @@ Public Class ProgramTests
     Public Sub FlowCommandsSkipCommentAndEnd()
         Dim run As New ScriptRun()
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true", "if 1 = 2", "", "display skipped", "display run1",
-            "if 1 = 2 then", "display skipped", "endif", "if 2 = 2 {", "display run2", "}", "if 1 = 2", "rem cancel", "display run3",
+            "if 1 = 2 then", "display skipped", "endif ", "if 2 = 2 {", "display run2", "}", "if 1 = 2", "rem cancel", "display run3",
             "'quoted", "//slashed", "if 1 = 2", "pause 5", "stopifmachine NOTTHISPC", "if 1 = 2", "end",
             "stopifmachine " & Environment.MachineName, "display never", "end"}))
         Assert.Contains("IF                   1 = 2 - FALSE", log)

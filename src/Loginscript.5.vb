@@ -192,8 +192,8 @@ Partial Public Class Loginscript
     End Function
 
     ''' <summary>
-    ''' Runs FiletoRun as UserName through PowerShell Start-Process. It logs the command with the
-    ''' password masked, then logs the program's output read back from a temp file.
+    ''' Runs FiletoRun as UserName through PowerShell Start-Process. It logs the command, then
+    ''' logs the program's output read back from a temp file.
     ''' </summary>
     Public Sub RunFileAs(ByVal UserName As String, ByVal FiletoRun As String, ByVal EncryptedPass As String, ByVal Arguments As String)
 
@@ -229,37 +229,31 @@ Partial Public Class Loginscript
         ' text sits inside double quotes on the command line, so embedded double quotes get a
         ' backslash. For example ab'c"d becomes ab''c\"d.
         Dim SafeUser As String = Replace(Replace(UserName, "'", "''"), """", "\""")
-        Dim SafePass As String = Replace(Replace(UnPass, "'", "''"), """", "\""")
+        Dim SafeArguments As String = Replace(Replace(Trim(nofilearguments), "'", "''"), """", "\""")
 
         ' The started program's output reaches tempfile through Start-Process, because it runs as
         ' another account and does not write to this powershell.exe's redirected stream.
         ' Start-Process is called without -Wait, so the outer shell may finish before the program
-        ' does.
+        ' does. The password is not on the command line, where other processes can read it: the
+        ' shell reads it from its standard input.
         Arguments = "-NoLogo -command " & """" & " " & "&{&'Start-Process'" &
                     " " & "-Credential" &
                     " " & "(New-Object System.Management.Automation.PSCredential (" & "'" & SafeUser & "'" &
                     " " & "," &
-                    " " & "(ConvertTo-SecureString " & "'" & SafePass & "'" &
+                    " " & "(ConvertTo-SecureString " & "([Console]::In.ReadLine())" &
                     " " & "-AsPlainText -Force)))" &
                     " " & "-FilePath" &
                     " " & FiletoRun &
+                    If(Len(SafeArguments) > 0, " " & "-ArgumentList" & " " & "'" & SafeArguments & "'", "") &
                     " " & "-WindowStyle Hidden" &
                     " " & "-RedirectStandardOutput" &
                     " " & "'" & tempfile & "'" & "}" & """"
-
-        ' The log copy masks the password by replacing the exact quoted SafePass text. It must
-        ' match how SafePass is embedded in Arguments above, so change both together. An empty
-        ' password has nothing to mask.
-        Dim LogArguments As String = Arguments
-        If Len(SafePass) > 0 Then
-            LogArguments = Replace(Arguments, "'" & SafePass & "'", "'********'")
-        End If
 
         If Len(psExe) > 0 Then
             AddDebug("RunAS ->" & psExe, True)
         End If
         If Len(Arguments) > 0 Then
-            AddDebug("Arg ->" & LogArguments, True)
+            AddDebug("Arg ->" & Arguments, True)
         End If
 
 
@@ -284,6 +278,8 @@ Partial Public Class Loginscript
                 psi.UseShellExecute = False
                 psi.CreateNoWindow = True
                 Dim RunProcess As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+                RunProcess.StandardInput.WriteLine(UnPass)
+                RunProcess.StandardInput.Close()
 
                 RunProcess.WaitForExit(25000)
                 Application.DoEvents()

@@ -59,13 +59,13 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub RunAsStartsTheProgramWithTheDecodedPasswordMasked()
+    Public Sub RunAsStartsTheProgramWithThePasswordOffItsCommandLine()
         Dim run As New ScriptRun(), f As String = Prepare(run)
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
             "encrypt secret", "runas bob """ & f & "/t.sh""|ESUDSB"}))
 
         Assert.Contains("Encrypted/Decrypted String secret is ESUDSB", log)
-        Assert.Contains("('bob' , (ConvertTo-SecureString '********' -AsPlainText -Force))) -FilePath """ & f & "/t.sh"" -WindowStyle", log)
+        Assert.Contains("('bob' , (ConvertTo-SecureString ([Console]::In.ReadLine()) -AsPlainText -Force))) -FilePath """ & f & "/t.sh"" -WindowStyle", log)
         Assert.Contains("Out ->ran ", log)
         Assert.False(File.Exists(f & "/tmp/loginscript.tmp"))
     End Sub

@@ -35,7 +35,7 @@ Partial Public Class Loginscript
 
                 scriptfile = Arguments
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo """ & Arguments & """"
+                    Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
                 bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
@@ -370,7 +370,7 @@ Partial Public Class Loginscript
 
                 scriptfile = Arguments
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo """ & Arguments & """"
+                    Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
                 bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
@@ -490,7 +490,7 @@ Partial Public Class Loginscript
     End Sub
 
     ''' <summary>
-    ''' Starts the program and returns at once without waiting for it or reading its output.
+    ''' Starts the program and returns at once without waiting for it; its output is dropped.
     ''' </summary>
     Public Sub RunApp(ByVal FileName As String, ByVal Arguments As String)
 
@@ -512,7 +512,7 @@ Partial Public Class Loginscript
                 End If
 
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo """ & Arguments & """"
+                    Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
 
                 bValid = True
@@ -576,6 +576,10 @@ Partial Public Class Loginscript
                 .WindowStyle = ProcessWindowStyle.Normal
             End With
             RunProcess.Start()
+            ' The output is read and dropped as it comes, so a program that writes much does not
+            ' stall on a full pipe.
+            RunProcess.BeginOutputReadLine()
+            RunProcess.BeginErrorReadLine()
             Application.DoEvents()
         Else
             AddDebug("--> ERROR: Cant Find File '" & scriptfile & "'", True)

@@ -25,9 +25,14 @@ Public Class HostTests
     <Fact>
     Public Sub RunAndRunAppStartProgramsAndBatchFiles()
         Dim run As New ScriptRun(), f As String = Prepare(run)
+        File.WriteAllText(f & "/v.vbs", "WScript.Echo ""vb""" & vbCrLf)
+        ' big.sh writes more than a pipe holds, then big.out only if all of it was taken.
+        File.WriteAllText(f & "/big.sh", "#!/bin/sh" & vbLf & "head -c 300000 /dev/zero | tr '\0' x && echo done > """ & f & "/big.out""" & vbLf)
+        Process.Start("chmod", "+x " & f & "/big.sh").WaitForExit()
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
             "run " & f & "/t.sh 'run'", "run " & f & "/t.bat 'runbat'",
-            "runapp " & f & "/t.sh 'app'", "runapp " & f & "/t.bat 'appbat'"}))
+            "runapp " & f & "/t.sh 'app'", "runapp " & f & "/t.bat 'appbat'",
+            "run " & f & "/v.vbs 'runvbs'", "runapp " & f & "/v.vbs 'appvbs'", "runapp " & f & "/big.sh", "sleep 1"}))
 
         Assert.Contains("Out ->ran run", log)
         Assert.Contains("Arg ->/C """ & f & "/t.bat"" runbat", log)
@@ -37,6 +42,9 @@ Public Class HostTests
         Assert.Equal("bat runbat" & vbLf, File.ReadAllText(f & "/runbat.out"))
         Assert.Equal("ran app" & vbLf, Wait(f & "/app.out"))
         Assert.Equal("bat appbat" & vbLf, Wait(f & "/appbat.out"))
+        Assert.Contains("Arg ->//NoLogo """ & f & "/v.vbs"" runvbs", log)
+        Assert.Contains("Arg ->//NoLogo """ & f & "/v.vbs"" appvbs", log)
+        Assert.Equal("done" & vbLf, Wait(f & "/big.out"))
     End Sub
 
     <Fact>
@@ -46,9 +54,10 @@ Public Class HostTests
         File.WriteAllText(f & "/s.ps1", "Write-Output ""ps one"" two" & vbCrLf)
         File.WriteAllText(f & "/c.cmd", "echo cmd out" & vbCrLf)
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
-            "runresult " & f & "/v.vbs|uservar1", "runresult " & f & "/s.ps1|UserVar2",
+            "runresult " & f & "/v.vbs 'one'|uservar1", "runresult " & f & "/s.ps1|UserVar2",
             "runresult " & f & "/c.cmd|show", "display %uservar1%+%uservar2%"}))
 
+        Assert.Contains("Arg ->//NoLogo """ & f & "/v.vbs"" 'one'", log)
         ' The host's banner is logged but left out of the result; lines are joined by vbNewLine.
         Assert.Contains("Out ->Microsoft (R) Windows Script Host Version 5812", log)
         Assert.Contains("USERVAR1 = from vb" & vbLf, log)

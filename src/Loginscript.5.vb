@@ -129,6 +129,7 @@ Partial Public Class Loginscript
                 ' still running alone.
                 RunProcess.WaitForExit(20000)
                 Application.DoEvents()
+                RunProcess.Dispose()
 
                 i = 0
                 If Len(tempFile) > 0 Then
@@ -293,6 +294,7 @@ Partial Public Class Loginscript
                         RunProcess.Kill()
                     End If
                 End If
+                RunProcess.Dispose()
 
                 ' This pause and the read retries below give the program time to create and
                 ' release tempfile. Each failed read waits one second, for at most ten tries,
@@ -450,6 +452,7 @@ Partial Public Class Loginscript
 
                 RunProcess.WaitForExit(25000)
                 Application.DoEvents()
+                RunProcess.Dispose()
 
                 i = 0
                 If Len(tempFile) > 0 Then
@@ -665,7 +668,8 @@ Partial Public Class Loginscript
                 result.Sort()
 
                 Application.DoEvents()
-            Catch
+            Catch ex As System.Exception
+                AddDebug("--> ERROR: " & ou & " " & ex.Message & " - FAILED", True)
             End Try
         End If
         GetOUGroups = result

@@ -385,8 +385,8 @@ Partial Public Class Loginscript
         info.pPrintProcessor = "WinPrint"
         info.pDatatype = "RAW"
         Try
-            Dim hPrinter As Long = AddPrinter(IntPtr.Zero, 2, info)
-            If hPrinter <> 0 Then
+            Dim hPrinter As IntPtr = AddPrinter(IntPtr.Zero, 2, info)
+            If hPrinter <> IntPtr.Zero Then
                 ClosePrinter(hPrinter)
                 result = "OK"
                 PrinterName = GetAllPrinters()

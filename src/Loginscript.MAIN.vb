@@ -81,20 +81,20 @@ Partial Public Class Loginscript
         Public pDriverName As String
         Public pComment As String
         Public pLocation As String
-        Public pDevMode As Long
+        Public pDevMode As IntPtr
         Public pSepFile As String
         Public pPrintProcessor As String
         Public pDatatype As String
         Public pParameters As String
-        Public pSecurityDescriptor As Long
-        Public Attributes As Long
-        Public Priority As Long
-        Public DefaultPriority As Long
-        Public StartTime As Long
-        Public UntilTime As Long
-        Public Status As Long
-        Public cJobs As Long
-        Public AveragePPM As Long
+        Public pSecurityDescriptor As IntPtr
+        Public Attributes As Integer
+        Public Priority As Integer
+        Public DefaultPriority As Integer
+        Public StartTime As Integer
+        Public UntilTime As Integer
+        Public Status As Integer
+        Public cJobs As Integer
+        Public AveragePPM As Integer
     End Structure
 
 

@@ -115,7 +115,7 @@ Partial Public Class Loginscript
     Dim LastMD5Hash As String = ""
 
 
-    Private Declare Auto Function SHQueryRecycleBin Lib "shell32.dll" Alias "SHQueryRecycleBinA" (ByVal pszRootPath As String, ByRef pSHQueryRBInfo As SHQUERYRBINFO) As Long
+    Private Declare Ansi Function SHQueryRecycleBin Lib "shell32.dll" Alias "SHQueryRecycleBinA" (ByVal pszRootPath As String, ByRef pSHQueryRBInfo As SHQUERYRBINFO) As Long
     Private Const SHERB_NOCONFIRMATION As Long = &H1
     Private Const SHERB_NOPROGRESSUI As Long = &H2
     Private Const SHERB_NOSOUND As Long = &H4
@@ -133,12 +133,12 @@ Partial Public Class Loginscript
     Friend WithEvents Version As System.Windows.Forms.TextBox
 
     <DllImport("winspool.drv", EntryPoint:="AddPrinterA", CharSet:=CharSet.Ansi, SetLastError:=True, exactspelling:=True)>
-    Private Shared Function AddPrinter(ByVal pName As IntPtr, ByVal Level As Int32, ByVal pPrinter As PRINTER_INFO_2) As Int64
+    Private Shared Function AddPrinter(ByVal pName As IntPtr, ByVal Level As Int32, ByRef pPrinter As PRINTER_INFO_2) As IntPtr
     End Function
 
 
     <DllImport("winspool.drv", EntryPoint:="ClosePrinter", CharSet:=CharSet.Ansi, SetLastError:=True, exactspelling:=True)>
-    Private Shared Function ClosePrinter(ByVal hPrinter As Int64) As Int64
+    Private Shared Function ClosePrinter(ByVal hPrinter As IntPtr) As Int32
     End Function
 
     Public Sub New()

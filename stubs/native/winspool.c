@@ -1,8 +1,9 @@
-/* Stands in for winspool.drv's AddPrinterA and ClosePrinter, as Loginscript declares them:
-   PRINTER_INFO_2 passed by value (a VB Structure: String as char*, Long as 64 bits), Int64
-   handles and results. A printer is a Win32_Printer instance of the WMI stand-in: a line of
-   $windir/system32/wbem/Win32_Printer.txt (name=value pairs split by tabs, \ tab CR LF escaped
-   as \\ \t \r \n). A failure returns 0 with Windows' error number as the last error (errno). */
+/* Stands in for winspool.drv's AddPrinterA and ClosePrinter, with their native signatures:
+   PRINTER_INFO_2 passed by pointer (strings as char*, DWORDs as 32 bits), handles as pointers,
+   a BOOL from ClosePrinter. A printer is a Win32_Printer instance of the WMI stand-in: a line
+   of $windir/system32/wbem/Win32_Printer.txt (name=value pairs split by tabs, \ tab CR LF
+   escaped as \\ \t \r \n). A failure returns 0 with Windows' error number as the last error
+   (errno). */
 #include <errno.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -13,10 +14,11 @@
 
 typedef struct {
     char *pServerName, *pPrinterName, *pShareName, *pPortName, *pDriverName, *pComment, *pLocation;
-    long long pDevMode;
+    void *pDevMode;
     char *pSepFile, *pPrintProcessor, *pDatatype, *pParameters;
-    long long pSecurityDescriptor, Attributes, Priority, DefaultPriority, StartTime, UntilTime,
-        Status, cJobs, AveragePPM;
+    void *pSecurityDescriptor;
+    unsigned int Attributes, Priority, DefaultPriority, StartTime, UntilTime, Status, cJobs,
+        AveragePPM;
 } PRINTER_INFO_2;
 
 static char *opened[256]; /* the printers AddPrinterA opened; handle = index + 1 */
@@ -65,10 +67,11 @@ static void put(FILE *f, const char *sep, const char *key, const char *val)
         else fputc(*val, f);
 }
 
-static long long fail(int e) { errno = e; return 0; }
+static void *fail(int e) { errno = e; return NULL; }
 
-long long AddPrinterA(char *pName, int Level, PRINTER_INFO_2 p)
+void *AddPrinterA(char *pName, unsigned int Level, PRINTER_INFO_2 *pPrinter)
 {
+    PRINTER_INFO_2 p = *pPrinter;
     char printers[4096], ports[4096], host[256] = "";
     size_t port = p.pPortName ? strlen(p.pPortName) : 0;
     int i, dflt;
@@ -97,12 +100,13 @@ long long AddPrinterA(char *pName, int Level, PRINTER_INFO_2 p)
     fputc('\n', f);
     if (fclose(f)) return fail(5);
     opened[i] = strdup(p.pPrinterName);
-    return i + 1;
+    return (void *)(long)(i + 1);
 }
 
-long long ClosePrinter(long long hPrinter)
+int ClosePrinter(void *handle)
 {
-    if (hPrinter < 1 || hPrinter > 256 || !opened[hPrinter - 1]) return fail(6); /* ERROR_INVALID_HANDLE */
+    long hPrinter = (long)handle;
+    if (hPrinter < 1 || hPrinter > 256 || !opened[hPrinter - 1]) { fail(6); return 0; } /* ERROR_INVALID_HANDLE */
     free(opened[hPrinter - 1]);
     opened[hPrinter - 1] = NULL;
     return 1;

@@ -10,12 +10,12 @@ Partial Public Class Loginscript
     Dim AppVersion As String = My.Application.Info.Version.ToString 'get application version
     ''' <summary>
     ''' The WinNT provider expects DOMAIN/user, so the backslash from the account name is turned
-    ''' into a slash. Field initializers run when the form is constructed, so this directory lookup
-    ''' happens before Load and even with the nodomain switch.
+    ''' into a slash. The directory lookup of FullName happens in Load, even with the nodomain
+    ''' switch; when the directory can't be reached, FullName stays empty.
     ''' </summary>
     Dim DomainUser As String = WindowsIdentity.GetCurrent().Name.Replace("\", "/")
     Dim ADEntry As New DirectoryServices.DirectoryEntry("WinNT://" & DomainUser)
-    Dim FullName As String = ADEntry.Properties("FullName").Value
+    Dim FullName As String = ""
     Dim DomainName As String = UCase(System.Environment.UserDomainName)
     Dim MachineName As String = UCase(System.Environment.MachineName)
     Dim CurrentPath As String = My.Computer.FileSystem.CurrentDirectory
@@ -147,6 +147,10 @@ Partial Public Class Loginscript
 
     Private Sub Loginscript_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim o() As String
+        Try
+            FullName = ADEntry.Properties("FullName").Value
+        Catch
+        End Try
         ' Switches are case-insensitive. A number above 1000 replaces the 30000 ms timer interval,
         ' and smaller numbers are ignored.
         For Each v As String In My.Application.CommandLineArgs

@@ -8,6 +8,8 @@ Public Class ScriptRun
     Public ReadOnly Dir As String = Path.Combine(Folder, "run")
     Public ReadOnly Home As String = Path.Combine(Folder, "home")
     Public ReadOnly Environment As New Dictionary(Of String, String)
+    ''' <summary>When set, the run is made by this user id (one with no account here), in its own X server.</summary>
+    Public UserId As String = ""
     Public Output As String = ""
 
     Private Shared Function FindRoot() As String
@@ -24,6 +26,11 @@ Public Class ScriptRun
         Directory.CreateDirectory(Path.Combine(Folder, "tmp"))
         File.WriteAllText(Path.Combine(Dir, "Loginscript.ini"), ini)
         Dim psi As New ProcessStartInfo("bash", """" & Path.Combine(Root, "stubs", "start") & """ """ & Dir & """ " & switches)
+        If UserId <> "" Then
+            Process.Start("chown", "-R " & UserId & " " & Folder).WaitForExit()
+            psi = New ProcessStartInfo("setpriv", "--reuid=" & UserId & " --regid=" & UserId & " --clear-groups bash " & psi.Arguments)
+            psi.EnvironmentVariables.Remove("DISPLAY")
+        End If
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True

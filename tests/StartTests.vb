@@ -19,4 +19,14 @@ Public Class StartTests
         Assert.Equal("first line" & Environment.NewLine, File.ReadAllText(Path.Combine(folder, "notes.txt")))
     End Sub
 
+    ' The directory does not know this account: the window is still made, with no full name.
+    <Fact>
+    Public Sub StartsWhenTheDirectoryDoesNotKnowTheUser()
+        Dim run As New ScriptRun() With {.UserId = "4242"}
+        Dim log As String = run.Start("debug true" & vbCrLf & "display [#fullusername#]")
+
+        Assert.Contains("DISPLAY              []", log)
+        Assert.Contains("Script Engine Completed.", log)
+    End Sub
+
 End Class

@@ -130,7 +130,7 @@ Partial Public Class Loginscript
             End If
             If My.Computer.FileSystem.FileExists(inifile) = True Then
                 Encoding = DetectEncoding(inifile)
-                PreDebugText = inifile & " Encoding: " & Encoding & vbCrLf
+                PreDebugText &= inifile & " Encoding: " & Encoding & vbCrLf
                 ' Only "ASCII" and "Unicode" change ReadEncoding. Any other detected encoding
                 ' leaves ReadEncoding at whatever value it already held.
                 Select Case Encoding
@@ -142,12 +142,12 @@ Partial Public Class Loginscript
 
                 Dim lines As String()
                 ' Starting from an empty array means a failed read gives zero loop passes. The
-                ' script still reaches the "Completed" log line.
+                ' error is logged and the script still reaches the "Completed" log line.
                 lines = New String() {}
                 Try
                     lines = IO.File.ReadAllLines(inifile, ReadEncoding)
-                Catch
-                    'No lines string
+                Catch ex As Exception
+                    AddDebug("--> ERROR: " & inifile & " " & ex.Message & " - FAILED", True)
                 End Try
 
                 Dim ItemSize As Integer = 0
@@ -200,10 +200,9 @@ Partial Public Class Loginscript
                             Case Is = "increasetimeout"
                                 If Len(Part2) > 0 Then
                                     AddDebug(Part2, True)
-                                    ' Part2 must be numeric, because CInt throws on other text.
-                                    ' Only 2 to 9 are accepted; values outside that range are
-                                    ' ignored silently.
-                                    If CInt(Part2) > 1 And CInt(Part2) < 10 Then IncreasedTimeout = Part2
+                                    ' Only 2 to 9 are accepted; other text and values outside
+                                    ' that range are ignored silently.
+                                    If IsNumeric(Part2) AndAlso CInt(Part2) > 1 AndAlso CInt(Part2) < 10 Then IncreasedTimeout = Part2
                                 End If
                                 ResetIF()
 
@@ -716,7 +715,7 @@ Partial Public Class Loginscript
                                                     FileName = Part2e & "\" & GetFileName(sourceFile)
                                                     My.Computer.FileSystem.CopyFile(sourceFile, FileName, True)
                                                 Catch ex As Exception
-                                                    AddDebug("--> ERROR: " + folderName + " " + ex.Message + " - FAILED", True)
+                                                    AddDebug("--> ERROR: " + sourceFile + " " + ex.Message + " - FAILED", True)
                                                 End Try
                                                 Application.DoEvents()
                                             Next
@@ -771,7 +770,7 @@ Partial Public Class Loginscript
                                             Try
                                                 My.Computer.FileSystem.CopyFile(Part2, FileName, True)
                                             Catch ex As Exception
-                                                AddDebug("--> ERROR: " + folderName + " " + ex.Message + " - FAILED", True)
+                                                AddDebug("--> ERROR: " + Part2 + " " + ex.Message + " - FAILED", True)
                                             End Try
                                             Application.DoEvents()
                                             EnableLongTimeFunction = False
@@ -1206,7 +1205,7 @@ Partial Public Class Loginscript
                                 TestText = "Setting Heading to " & Part2
                                 If TestExists = 0 Or TestExists = 1 Then
                                     Heading.Text = Part2
-                                    PreviousPart2 = (Heading.Text = " " & Part2)
+                                    PreviousPart2 = Heading.Text
                                 End If
                                 PreviousResult = PreviousPart2
                                 PreviousPart2 = ""

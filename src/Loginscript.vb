@@ -172,7 +172,7 @@ Partial Public Class Loginscript
         ReadCFGFile(cfgFile)
         If logfilepath = "\Documents" Then
             logfilepath = DefaultUserPath & "\Documents"
-            PreDebugText = PreDebugText & "Default Logfile path is not found - Changing Log File Path to " & logfilepath
+            PreDebugText = PreDebugText & "Default Logfile path is not found - Changing Log File Path to " & logfilepath & vbCrLf
         End If
         ' The log is named after the executable, for example Login.exe gives Login.log.
         LogFile = logfilepath & "\" & Path.GetFileName(ProgramName).Replace(".exe", ".log")
@@ -204,7 +204,7 @@ Partial Public Class Loginscript
         ScriptText.Height = Me.Height - 10 - Heading.Height
         ScriptText.Width = Me.Width - 10
         ScriptText.Enabled = False
-        o = Regex.Split(AppVersion, "(\d.\d)")
+        o = Regex.Split(AppVersion, "(\d+\.\d+)")
         If o.Count() > 1 Then
             Version.Text = "Version " & o(1) & " "
         Else

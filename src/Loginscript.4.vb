@@ -430,8 +430,9 @@ Partial Public Class Loginscript
                 End If
                 file.Close()
             Catch ex As Exception
-                ' On a write failure the current line and PreDebugText are dropped, success is set
-                ' False, and the call returns without rethrowing.
+                ' On a write failure the file is closed, the current line and PreDebugText are
+                ' dropped, success is set False, and the call returns without rethrowing.
+                If file IsNot Nothing Then file.Close()
                 PreDebugText = ""
                 PrevLineNumber = LineNumber
                 success = False

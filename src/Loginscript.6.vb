@@ -22,7 +22,7 @@ Partial Public Class Loginscript
         Dim filepath As String = DefaultUserPath & "\debug.txt"
         Try
             ' debug.txt is overwritten on each run. Any exception, such as ADEntry being Nothing,
-            ' ends the dump silently and can leave the file partial or empty.
+            ' ends the dump silently, closes the file and can leave it partial or empty.
             file = My.Computer.FileSystem.OpenTextFileWriter(filepath, False)
             file.WriteLine("Name               :" & ProgramName)
             file.WriteLine("Appversion         :" & AppVersion)
@@ -62,6 +62,7 @@ Partial Public Class Loginscript
             file.Close()
             Application.DoEvents()
         Catch
+            If file IsNot Nothing Then file.Close()
         End Try
     End Sub
 
@@ -216,13 +217,13 @@ Partial Public Class Loginscript
         Dim filedata As String = ""
         Dim fileEncoding As String = ""
         If My.Computer.FileSystem.FileExists(fname) Then
-            fileEncoding = DetectEncoding(strFileName)
+            fileEncoding = DetectEncoding(fname)
             Try
                 ' Any encoding other than UTF-8 or ASCII is read as UTF-16 little-endian.
                 If fileEncoding = "UTF-8" Or fileEncoding = "ASCII" Then
-                    filedata = System.IO.File.ReadAllText(strFileName, System.Text.Encoding.UTF8)
+                    filedata = System.IO.File.ReadAllText(fname, System.Text.Encoding.UTF8)
                 Else
-                    filedata = System.IO.File.ReadAllText(strFileName, System.Text.Encoding.Unicode)
+                    filedata = System.IO.File.ReadAllText(fname, System.Text.Encoding.Unicode)
                 End If
             Catch ex As Exception
                 AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
@@ -348,10 +349,10 @@ Partial Public Class Loginscript
                         End If
                     Loop Until pos = 0 Or StartPos >= Len(filedata)
                     ' The result reports that an insertion was made, not that the file was saved.
-                    ' This write also produces UTF-8 without a BOM.
+                    ' The file is written back in the encoding it was read with.
                     If strReturn Then
                         Try
-                            System.IO.File.WriteAllText(strFileName, filedata)
+                            System.IO.File.WriteAllText(strFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
                         Catch ex As Exception
                             AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
                         End Try
@@ -409,9 +410,9 @@ Partial Public Class Loginscript
             Loop Until pos = 0 Or StartPos >= Len(filedata)
             If strReturn Then
                 Try
-                    ' WriteAllText without an encoding writes UTF-8 without a BOM, so a file read
-                    ' as UTF-16 is saved in a different encoding.
-                    System.IO.File.WriteAllText(strFileName, filedata)
+                    ' The file is written back in the encoding it was read with: UTF-8 without a
+                    ' BOM, or UTF-16.
+                    System.IO.File.WriteAllText(strFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
                 Catch ex As Exception
                     AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
                 End Try
@@ -439,7 +440,7 @@ Partial Public Class Loginscript
             ' empty or unreadable source writes nothing and returns False.
             filedata = PartEnvVar(filedata)
             Try
-                System.IO.File.WriteAllText(strNewFileName, filedata)
+                System.IO.File.WriteAllText(strNewFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
                 strReturn = True
             Catch ex As Exception
                 AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)

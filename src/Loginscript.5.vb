@@ -439,7 +439,13 @@ Partial Public Class Loginscript
                 psi.WindowStyle = ProcessWindowStyle.Hidden
                 psi.UseShellExecute = False
                 psi.CreateNoWindow = True
-                Dim RunProcess As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+                Dim RunProcess As System.Diagnostics.Process
+                Try
+                    RunProcess = System.Diagnostics.Process.Start(psi)
+                Catch ex As System.Exception
+                    AddDebug("--> ERROR: " & FileName & " " & ex.Message & " - FAILED", True)
+                    Exit Sub
+                End Try
 
                 Do Until RunProcess.StandardOutput.EndOfStream
                     Try

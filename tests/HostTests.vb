@@ -116,7 +116,7 @@ Public Class HostTests
     Public Sub MissingFilesAndIfsDecideWhatRuns()
         Dim run As New ScriptRun(), f As String = Prepare(run), b As String = f.Replace("/", "\")
         Dim log As String = run.Start(String.Join(vbCrLf, {"debug true",
-            "run " & f & "/missing.bat", "runresult " & f & "/missing.vbs|uservar3",
+            "run " & f & "/missing.bat", "run " & f & "/noprog", "runresult " & f & "/missing.vbs|uservar3",
             "runas bob """ & f & "/missing.sh""|ESUDSB", "runresult " & f & "/noprog|uservar4",
             "iffile " & b & "\nofile", "run " & f & "/t.sh 'skipped'",
             "iffile " & b & "\t.sh", "runresult " & f & "/t.sh|uservar5", "quser busy"}))
@@ -125,6 +125,7 @@ Public Class HostTests
         Assert.Contains("--> ERROR: Cant Find File '" & f & "/missing.vbs'", log)
         Assert.Contains("--> ERROR: Cant Find File '""" & f & "/missing.sh""'", log)
         Assert.Contains("Run -> File '" & f & "/noprog' Does not Exist!", log)
+        Assert.Contains("--> ERROR: " & f & "/noprog ", log)
         Assert.Contains("--> NO ACTION: IF File " & b & "\nofile Exists - FAILED", log)
         Assert.False(File.Exists(f & "/skipped.out"))
         Assert.Contains("IF File " & b & "\t.sh Exists - OK", log)

@@ -28,7 +28,7 @@ Imports System.Windows.Forms
 Partial Public Class Loginscript
     Inherits System.Windows.Forms.Form
 
-    Private Sub Loginscript_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+    Private Sub Loginscript_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
 
         ' The order of these three lines matters because later lines overwrite earlier ones. For
         ' example, hour 19 is set to "Afternoon" by the second line and then to "Evening" by the

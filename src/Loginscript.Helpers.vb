@@ -389,7 +389,7 @@ Partial Public Class Loginscript
             If hPrinter <> IntPtr.Zero Then
                 ClosePrinter(hPrinter)
                 result = "OK"
-                PrinterName = GetAllPrinters()
+                Printers = GetAllPrinters()
             Else
                 result = New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error()).Message
             End If

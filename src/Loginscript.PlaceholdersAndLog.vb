@@ -241,7 +241,7 @@ Partial Public Class Loginscript
                             strReplace = FormatToHumanReadableFileSize(prevfoldersize)
 
                         Case "defaultprinter"
-                            strReplace = PrinterDefaultName(PrinterName)
+                            strReplace = PrinterDefaultName(Printers)
 
                         Case "recyclesize"
                             strReplace = FormatToHumanReadableFileSize(recyclesize)

@@ -284,10 +284,10 @@ Partial Public Class Loginscript
                                 ResetIF()
 
                             Case Is = "defaultprinter"
-                                ' ResetIF sits inside this If. When PrinterName is Nothing, a
+                                ' ResetIF sits inside this If. When Printers is Nothing, a
                                 ' pending IF result is left in place.
-                                If PrinterName IsNot Nothing Then
-                                    tmpString = PrinterDefaultName(PrinterName)
+                                If Printers IsNot Nothing Then
+                                    tmpString = PrinterDefaultName(Printers)
                                     If tmpString <> "" Then
                                         AddText("Your Default Printer is " & tmpString)
                                     Else
@@ -520,12 +520,12 @@ Partial Public Class Loginscript
                             Case Is = "displayprinters"
                                 AddText("Users Network Printers")
                                 AddDebug("Users Network Printers", True)
-                                ItemSize = MaxCharGroup(30, GetPrinterDetails(PrinterName))
+                                ItemSize = MaxCharGroup(30, GetPrinterDetails(Printers))
                                 AddText(StrDup(ItemSize, "-"))
                                 AddDebug(StrDup(ItemSize, "-"), True)
-                                ' The printer list is walked only when PrinterName exists.
-                                If PrinterName IsNot Nothing Then
-                                    For Each Printer As PrinterDetails In PrinterName
+                                ' The printer list is walked only when Printers exists.
+                                If Printers IsNot Nothing Then
+                                    For Each Printer As PrinterDetails In Printers
                                         AddText(Printer.Name + " (" + Printer.Port + ")")
                                         AddDebug(Printer.Name + " (" + Printer.Port + ")", True)
                                     Next
@@ -535,8 +535,8 @@ Partial Public Class Loginscript
                             Case Is = "printermessage"
                                 AddDebug(Part2, True)
                                 If Len(Trim(Part2)) > 0 Then
-                                    If PrinterName IsNot Nothing Then
-                                        For Each Printer As PrinterDetails In PrinterName
+                                    If Printers IsNot Nothing Then
+                                        For Each Printer As PrinterDetails In Printers
                                             AddText(Part2 + " " + Printer.Name + " (" + Printer.Port + ")")
                                         Next
                                         Application.DoEvents()
@@ -906,7 +906,7 @@ Partial Public Class Loginscript
                             Case Is = "ifdefaultprinter"
                                 lastIfline = LineNumber
                                 TestText = "IF Default printer is set"
-                                If PrinterDefault(PrinterName) = True Then
+                                If PrinterDefault(Printers) = True Then
                                     AddDebug("Default Printer Found - TRUE", True)
                                     AddText(Part3)
                                     TestExists = 1
@@ -918,7 +918,7 @@ Partial Public Class Loginscript
                             Case Is = "ifnotdefaultprinter"
                                 lastIfline = LineNumber
                                 TestText = "IF Default printer Is NOT set"
-                                If Not PrinterDefault(PrinterName) Then
+                                If Not PrinterDefault(Printers) Then
                                     TestExists = 1
                                     AddDebug("Default Printer NOT Found - TRUE", True)
                                     AddText(Part3)

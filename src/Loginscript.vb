@@ -122,7 +122,7 @@ Partial Public Class Loginscript
     Private Const Whitelist = "1234567890qwertyuiopasdfghjklzxcvbnmQWERTYUIOPASDFGHJKLZXCVBNM `~!@#$%^&*()_-=+[]{};:""'|\<>?/ –"
     Public Const CCHDEVICENAME = 32
     Public Const CCHFORMNAME = 32
-    Dim PrinterName As List(Of PrinterDetails)
+    Dim Printers As List(Of PrinterDetails)
 
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
@@ -186,7 +186,7 @@ Partial Public Class Loginscript
             ' An empty list keeps the Contains check below from failing on Nothing.
             UserGroup = New List(Of String)
         End If
-        PrinterName = GetAllPrinters()
+        Printers = GetAllPrinters()
         If UCase(System.Environment.GetEnvironmentVariable("COMPUTERNAME")) <> "EXAMPLE-PC01" And checkAdmin Then
             ' This is a case-sensitive match against the lowercased "domain\domain admins". The
             ' check is skipped on the named computer and with the noadmin switch.

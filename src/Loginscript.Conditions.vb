@@ -111,7 +111,7 @@ Partial Public Class Loginscript
 
                 Else
                     If LCase(IFObject) = "recyclebin" Then
-                        foldersize = GetRecycleBinCount()
+                        foldersize = GetRecycleBinSize()
                         IFType = "foldersize"
 
                     ElseIf LCase(IFObject) = "user" Then

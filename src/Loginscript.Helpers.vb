@@ -359,7 +359,7 @@ Partial Public Class Loginscript
     ''' <summary>
     ''' The bytes in the recycle bins of all drives, -1 when the query fails.
     ''' </summary>
-    Private Function GetRecycleBinCount() As Long
+    Private Function GetRecycleBinSize() As Long
         Dim info As SHQUERYRBINFO
         info.cbSize = Marshal.SizeOf(info)
         Try

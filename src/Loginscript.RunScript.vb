@@ -1569,8 +1569,8 @@ Partial Public Class Loginscript
                                 lastIfline = LineNumber
                                 TestText = ""
                                 If Len(Part2) > 0 Then
-                                    recyclesize = GetRecycleBinCount()
-                                    ' A count of -1 skips the comparison. TestExists keeps its
+                                    recyclesize = GetRecycleBinSize()
+                                    ' A size of -1 skips the comparison. TestExists keeps its
                                     ' previous value and an empty Outcome is logged.
                                     If recyclesize <> -1 Then
                                         If ifgreater(recyclesize, Part2) = True Then

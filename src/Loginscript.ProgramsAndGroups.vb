@@ -75,11 +75,11 @@ Partial Public Class Loginscript
             Arguments = Nothing
         End If
 
-        Dim tempFile As String
+        Dim output As String
         Dim err As String
         Dim rc As New Process
 
-        tempFile = ""
+        output = ""
         err = ""
 
         ' scriptfile is set only when a script is wrapped in its host, so a direct program gets no
@@ -118,7 +118,7 @@ Partial Public Class Loginscript
                 ' not the child's error stream.
                 Do Until RunProcess.StandardOutput.EndOfStream
                     Try
-                        tempFile = RunProcess.StandardOutput.ReadToEnd
+                        output = RunProcess.StandardOutput.ReadToEnd
                     Catch ex As System.Exception
                         err = ex.Message
                     End Try
@@ -132,8 +132,8 @@ Partial Public Class Loginscript
                 RunProcess.Dispose()
 
                 i = 0
-                If Len(tempFile) > 0 Then
-                    Dim iArray() As String = Split(tempFile, Environment.NewLine, -1, vbBinaryCompare)
+                If Len(output) > 0 Then
+                    Dim iArray() As String = Split(output, Environment.NewLine, -1, vbBinaryCompare)
                     For Each line In iArray
                         i = i + 1
                         If i = 1 Then
@@ -428,7 +428,7 @@ Partial Public Class Loginscript
             If Len(FileName) > 0 Then
 
                 Dim rc As New Process
-                Dim tempFile As String = ""
+                Dim output As String = ""
                 Dim err As String = ""
 
                 Dim psi As New ProcessStartInfo
@@ -449,7 +449,7 @@ Partial Public Class Loginscript
 
                 Do Until RunProcess.StandardOutput.EndOfStream
                     Try
-                        tempFile = RunProcess.StandardOutput.ReadToEnd
+                        output = RunProcess.StandardOutput.ReadToEnd
                     Catch ex As System.Exception
                         err = ex.ToString
                     End Try
@@ -461,8 +461,8 @@ Partial Public Class Loginscript
                 RunProcess.Dispose()
 
                 i = 0
-                If Len(tempFile) > 0 Then
-                    Dim iArray() As String = Split(tempFile, Environment.NewLine, -1, vbBinaryCompare)
+                If Len(output) > 0 Then
+                    Dim iArray() As String = Split(output, Environment.NewLine, -1, vbBinaryCompare)
                     For Each line In iArray
                         i = i + 1
                         If i = 1 Then

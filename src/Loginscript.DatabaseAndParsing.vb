@@ -98,7 +98,7 @@ Partial Public Class Loginscript
                         End If
                     End If
                 Next
-                Dim strDBError As Boolean = False
+                Dim bDBError As Boolean = False
                 Dim DatasourceString = "Data Source=" & DatabaseServer & " ; Initial Catalog=" & DatabaseName & " ; User ID =" & DatabaseUsername & " ; Password=" & DatabasePassword & " ; Integrated Security=False ;"
                 Dim InsertData As String = "INSERT INTO " & DatabaseTable & " (" & SQLCMD & ") VALUES (" & SQLValues & ")"
                 Dim command As New SqlCommand()
@@ -117,9 +117,9 @@ Partial Public Class Loginscript
                     AddDebug(Replace(DatasourceString, "Password=" & DatabasePassword, "Password=*****"), True)
                     AddDebug(InsertData, True)
                     AddDebug(ex.Message, True)
-                    strDBError = True
+                    bDBError = True
                 Finally
-                    If strDBError = False Then AddDebug("SQL : " & InsertData, True)
+                    If bDBError = False Then AddDebug("SQL : " & InsertData, True)
                     If Not connection Is Nothing Then
                         connection.Close()
                     End If

@@ -254,7 +254,7 @@ Partial Public Class Loginscript
     End Sub
 
     Public Function CheckFile(ByVal strFileName As String, ByVal strFindText As String) As Boolean
-        Dim strReturn As Boolean = False
+        Dim bReturn As Boolean = False
         Dim pos As Long
         Dim fileEncoding As String = ""
         Dim filedata As String = ""
@@ -277,15 +277,15 @@ Partial Public Class Loginscript
                 pos = InStr(1, filedata, strFindText)
                 If pos > 0 Then
                     CheckFileCharPOS = pos
-                    strReturn = True
+                    bReturn = True
                 End If
             End If
         End If
-        Return strReturn
+        Return bReturn
     End Function
 
     Public Function AddToFile(ByVal strFileName As String, ByVal strFindText As String, ByVal strAddText As String, ByVal Action As String) As Boolean
-        Dim strReturn As Boolean = False
+        Dim bReturn As Boolean = False
         Dim pos As Integer
         Dim addoptions As String = ""
         Dim strBefore As String
@@ -342,7 +342,7 @@ Partial Public Class Loginscript
                                 ' For BEFORE with a match at 5 and 3 added characters, the found
                                 ' text moves to 8 and the next search starts at 9.
                                 StartPos = pos + Len(strAddText) + 1
-                                strReturn = True
+                                bReturn = True
                             Else
                                 StartPos = pos + 1
                             End If
@@ -350,7 +350,7 @@ Partial Public Class Loginscript
                     Loop Until pos = 0 Or StartPos >= Len(filedata)
                     ' The result reports that an insertion was made, not that the file was saved.
                     ' The file is written back in the encoding it was read with.
-                    If strReturn Then
+                    If bReturn Then
                         Try
                             System.IO.File.WriteAllText(strFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
                         Catch ex As Exception
@@ -361,11 +361,11 @@ Partial Public Class Loginscript
             Else
             End If
         End If
-        Return strReturn
+        Return bReturn
     End Function
 
     Public Function UpdateFile(ByVal strFileName As String, ByVal strFindText As String, ByVal strReplaceText As String) As Boolean
-        Dim strReturn As Boolean = False
+        Dim bReturn As Boolean = False
         Dim pos As Integer
         Dim StartPos As Integer = 1
         Dim strBefore As String
@@ -400,7 +400,7 @@ Partial Public Class Loginscript
                         ' containing the find text is not matched again. For example, "abc" found
                         ' at 10 and replaced by "xy" resumes at 12.
                         StartPos = pos + Len(strReplaceText)
-                        strReturn = True
+                        bReturn = True
                     Else
                         StartPos = pos + 1
                     End If
@@ -408,7 +408,7 @@ Partial Public Class Loginscript
                     StartPos = pos + 1
                 End If
             Loop Until pos = 0 Or StartPos >= Len(filedata)
-            If strReturn Then
+            If bReturn Then
                 Try
                     ' The file is written back in the encoding it was read with: UTF-8 without a
                     ' BOM, or UTF-16.
@@ -418,11 +418,11 @@ Partial Public Class Loginscript
                 End Try
             End If
         End If
-        Return strReturn
+        Return bReturn
     End Function
 
     Public Function UpdateAndCopyFile(ByVal strFileName As String, ByVal strNewFileName As String) As Boolean
-        Dim strReturn As Boolean = False
+        Dim bReturn As Boolean = False
         Dim fileEncoding As String = ""
         Dim filedata As String = ""
         fileEncoding = DetectEncoding(strFileName)
@@ -441,12 +441,12 @@ Partial Public Class Loginscript
             filedata = PartEnvVar(filedata)
             Try
                 System.IO.File.WriteAllText(strNewFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
-                strReturn = True
+                bReturn = True
             Catch ex As Exception
                 AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
             End Try
         End If
-        Return strReturn
+        Return bReturn
     End Function
 
     Public Sub AddDebugCMD(ByVal P1 As String, ByVal P2 As String, ByVal P2e As String, ByVal P3 As String)

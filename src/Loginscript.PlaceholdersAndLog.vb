@@ -325,14 +325,14 @@ Partial Public Class Loginscript
     End Sub
 
     Public Function AddDebugText() As String
-        Dim loc As String = ""
+        Dim result As String = ""
 
         ' Returns Part3 prefixed with "|", or an empty string when Part3 is blank.
         If Len(Trim(Part3)) > 0 Then
-            loc = "|" & Trim(Part3)
+            result = "|" & Trim(Part3)
         End If
 
-        Return loc
+        Return result
     End Function
     Public Sub AddText(ByVal Text As String)
 

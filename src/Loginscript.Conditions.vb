@@ -367,9 +367,6 @@ Partial Public Class Loginscript
 
         End If
 
-
-        returnstr = returnstr
-
         Return returnstr
     End Function
 

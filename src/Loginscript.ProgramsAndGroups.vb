@@ -13,7 +13,6 @@ Partial Public Class Loginscript
         RunFileResult = ""
 
         Dim i As Integer = 0
-        Dim bCscript As Boolean = False
         Dim nofilearguments As String = Arguments
         Dim scriptfile As String = ""
 
@@ -37,7 +36,6 @@ Partial Public Class Loginscript
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
                     Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
-                bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
@@ -45,7 +43,6 @@ Partial Public Class Loginscript
                 Else
                     FileName = "cmd.exe"
                 End If
-                bCscript = True
                 Arguments = Prune(Arguments, """")
                 scriptfile = Arguments
                 Arguments = "/C " & """" & Arguments & """" & " " & nofilearguments
@@ -61,7 +58,6 @@ Partial Public Class Loginscript
                         FileName = "powershell.exe"
                     End If
                 End If
-                bCscript = True
                 Arguments = Prune(Arguments, """")
                 scriptfile = Arguments
                 Arguments = "-NoLogo -File " & """" & Arguments & """" & " " & nofilearguments
@@ -77,7 +73,6 @@ Partial Public Class Loginscript
 
         Dim output As String
         Dim err As String
-        Dim rc As New Process
 
         output = ""
         err = ""
@@ -264,10 +259,6 @@ Partial Public Class Loginscript
 
                 Dim i As Integer = 0
 
-                Dim rc As New Process
-                Dim output As String = ""
-                Dim err As String = ""
-
                 Dim psi As New ProcessStartInfo
                 psi.FileName = psExe
                 psi.Arguments = Arguments
@@ -355,7 +346,6 @@ Partial Public Class Loginscript
 
         Dim i As Integer = 0
         Dim bValid As Boolean = True
-        Dim bCscript As Boolean = False
         Dim nofilearguments As String = Arguments
         Dim scriptfile As String = ""
 
@@ -374,7 +364,6 @@ Partial Public Class Loginscript
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
                     Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
-                bCscript = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
@@ -382,7 +371,6 @@ Partial Public Class Loginscript
                 Else
                     FileName = "cmd.exe"
                 End If
-                bCscript = True
                 Arguments = Prune(Arguments, """")
                 scriptfile = Arguments
                 Arguments = "/C " & """" & Arguments & """" & " " & nofilearguments
@@ -397,7 +385,6 @@ Partial Public Class Loginscript
                         FileName = "powershell.exe"
                     End If
                 End If
-                bCscript = True
                 Arguments = Prune(Arguments, """")
                 scriptfile = Arguments
                 Arguments = "-NoLogo -File " & """" & Arguments & """" & " " & nofilearguments
@@ -427,7 +414,6 @@ Partial Public Class Loginscript
 
             If Len(FileName) > 0 Then
 
-                Dim rc As New Process
                 Dim output As String = ""
                 Dim err As String = ""
 
@@ -503,7 +489,6 @@ Partial Public Class Loginscript
     ''' </summary>
     Public Sub RunApp(ByVal FileName As String, ByVal Arguments As String)
 
-        Dim bValid As Boolean = False
         Dim nofilearguments As String = Arguments
         Dim scriptfile As String = ""
 
@@ -523,8 +508,6 @@ Partial Public Class Loginscript
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
                     Arguments = "//NoLogo """ & Arguments & """" & " " & nofilearguments
                 End If
-
-                bValid = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
 
                 Arguments = FileName
@@ -533,7 +516,6 @@ Partial Public Class Loginscript
                 Else
                     FileName = "cmd.exe"
                 End If
-                bValid = True
                 Arguments = Prune(Arguments, """")
                 Arguments = "/C " & """" & Arguments & """" & " " & nofilearguments
 
@@ -548,7 +530,6 @@ Partial Public Class Loginscript
                         FileName = "powershell.exe"
                     End If
                 End If
-                bValid = True
                 Arguments = Prune(Arguments, """")
                 scriptfile = Arguments
                 Arguments = "-NoLogo -File " & """" & Arguments & """" & " " & nofilearguments

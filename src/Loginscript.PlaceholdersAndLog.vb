@@ -16,12 +16,11 @@ Partial Public Class Loginscript
 
     Private Function PartEnvVar(ByVal strPart As Object) As String
         Dim i, pvar, loc As Integer
-        Dim str1, str2 As String
+        Dim str1 As String
         Dim bFound As Boolean = False
-        Dim varName, varName2 As String
-        Dim bExists As Boolean = False
+        Dim varName As String
         Dim strReplace As String = ""
-        Dim strContent, strTempContent As String
+        Dim strContent As String
 
         strContent = strPart
 
@@ -158,7 +157,6 @@ Partial Public Class Loginscript
                         ' Unknown names leave strReplace empty, so the placeholder is removed from
                         ' the line.
                         Case Else
-                            varName2 = ""
                     End Select
                     strContent = Replace(strContent, dbvariable(i), strReplace, 1, -1, CompareMethod.Binary)
                 End If
@@ -278,9 +276,6 @@ Partial Public Class Loginscript
 
                         Case "folder"
                             strReplace = CurrentFolder
-
-                        Case Else
-                            varName2 = ""
                     End Select
                     ' Detection above ignores case but this replace is case-sensitive, so only
                     ' text spelled exactly as the pvariable entry is substituted.
@@ -364,8 +359,6 @@ Partial Public Class Loginscript
     End Sub
 
     Public Sub CreateLogFile()
-        Dim filesize As Long = 0
-
         If DebugFile = True Then
             Try
                 ' Opening with append False creates the log or empties an existing one.
@@ -375,10 +368,6 @@ Partial Public Class Loginscript
                 ' The error is kept in PreDebugText so it prefixes the next line written by
                 ' AddDebug.
                 PreDebugText = PreDebugText & " ERROR Creating Log file '" & LogFile & "' " & ex.Message
-            End Try
-
-            Try
-            Catch
             End Try
 
             Application.DoEvents()

@@ -82,7 +82,6 @@ Partial Public Class Loginscript
         'Called to write a row to the DB
         Dim SQLCMD As String
         Dim SQLValues As String
-        Dim RowCount As Integer
         If DatabaseType = "MSSQL" Then
             AddDebug("Connection using MSSQL Driver", True)
             If Not (DatabaseColumn Is Nothing) Then
@@ -111,7 +110,7 @@ Partial Public Class Loginscript
                     For pos = 0 To UBound(DatabaseColumn)
                         If Len(DatabaseColumn(pos)) > 0 Then command.Parameters.AddWithValue("@p" & pos, If(DatabaseValue(pos), ""))
                     Next
-                    RowCount = command.ExecuteNonQuery()
+                    command.ExecuteNonQuery()
                 Catch ex As Exception
                     AddDebug("--> ERROR: Could not save database record", True)
                     AddDebug(Replace(DatasourceString, "Password=" & DatabasePassword, "Password=*****"), True)
@@ -152,7 +151,6 @@ Partial Public Class Loginscript
 
     Private Sub DisplayEncrypted(password As String)
         Dim strData As String
-        strData = ""
         strData = DecryptPassword(password)
         AddDebug("Encrypted/Decrypted String " & password & " is " & strData, True)
         Debug.WriteLine("Password Encoded:  " & strData)
@@ -160,7 +158,6 @@ Partial Public Class Loginscript
 
     Private Sub CreatePassword(password As String)
         Dim strData As String
-        strData = ""
         strData = DecryptPassword(password)
         Debug.WriteLine("Password Encoded: " & strData)
         Debug.WriteLine("Password Decoded: " & password)
@@ -169,20 +166,14 @@ Partial Public Class Loginscript
 
     Function CreateSecurePassword(password As String)
         'Create a Secure Password using 3 DES Triple Encryption
-        Dim strData As String
         Dim secure As New Simple3Des(password)
-        strData = secure.EncryptData(password)
-        Return strData
+        Return secure.EncryptData(password)
     End Function
 
     Function ValidateSecurePassword(password As String)
         'Test the 3 DES (Triple DES Encryption to check the password is valid
-        Dim strData As String
-        Dim strData2 As String
         Dim secure As New Simple3Des(password)
-        strData = secure.EncryptData(password)
-        strData2 = secure.DecryptData(strData)
-        If strData2 = password Then
+        If secure.DecryptData(secure.EncryptData(password)) = password Then
             Return True
         Else
             Return False
@@ -319,29 +310,21 @@ Partial Public Class Loginscript
 
             If Len(Part3) > 0 Then
                 ' Take care of environmental variables
-                Dim strValue = Part3
-                Part3 = PartEnvVar(strValue)
+                Part3 = PartEnvVar(Part3)
             End If
 
             If Len(Part2) > 2 Then
-                Dim strValue = Part2
-                Dim strValuenotrim = Part2notrim
-
-                Part2 = PartEnvVar(strValue)
-                Part2notrim = PartEnvVar(strValuenotrim)
-
-
+                Part2 = PartEnvVar(Part2)
+                Part2notrim = PartEnvVar(Part2notrim)
             End If
 
             If Len(Part2e) > 2 Then
-                Dim strValue = Part2e
-                Part2e = PartEnvVar(strValue)
+                Part2e = PartEnvVar(Part2e)
             End If
 
             If MAXargsplit > 0 Then
                 For mpos = 0 To MAXargsplit - 1
-                    Dim strValue = argsplit(mpos)
-                    argsplit(mpos) = PartEnvVar(strValue)
+                    argsplit(mpos) = PartEnvVar(argsplit(mpos))
                 Next
             End If
 

@@ -220,7 +220,7 @@ Partial Public Class Loginscript
             End If
 
             If UCase(Part1) = "IF" Or UCase(Part1) = "IFNOT" Then
-                If Len(Part2) And Not IFEnabled Then
+                If Len(Part2) > 0 And Not IFEnabled Then
                     Part2 = Part2notrim
                     Exit Sub
                 End If

@@ -589,11 +589,8 @@ Partial Public Class Loginscript
                                         Else
                                             TestText = "IF User in All Groups = '" & DomainName & "\" & argsplit(GroupArgsplit) & "'"
                                         End If
-                                        ' Negating a Boolean gives 1 for True and 0 for False. The
-                                        ' test is therefore true exactly when the user is not in
-                                        ' this group, and one missing group makes the whole "all
-                                        ' groups" test false.
-                                        If -UserGroup.Contains(LCase(DomainName) + "\" + LCase(argsplit(GroupArgsplit))) = 0 Then
+                                        ' One missing group makes the whole "all groups" test false.
+                                        If Not UserGroup.Contains(LCase(DomainName) + "\" + LCase(argsplit(GroupArgsplit))) Then
                                             TestExists = -1
                                         End If
                                     Next
@@ -979,9 +976,7 @@ Partial Public Class Loginscript
                             Case Is = "runas"
                                 If TestExists = 0 Or TestExists = 1 Then
                                     TestText = "RUN File using credentails " & Part2 & " " & Part2e
-                                    ' Len(Part2e) takes part as a number here. The condition holds
-                                    ' when that length is non-zero.
-                                    If Len(Part2) > 0 And Len(Part2e) Then
+                                    If Len(Part2) > 0 And Len(Part2e) > 0 Then
                                         RunFileAs(Part2, Part2e, Part3, "")
                                         Application.DoEvents()
                                     End If

@@ -494,7 +494,7 @@ Partial Public Class Loginscript
                                     For Each GroupName As String In OUGroup
                                         ' The lookup key is built in lower case, so UserGroup
                                         ' entries must be stored in lower case for a match.
-                                        If UserGroup.Contains((LCase(DomainName) + "\" + LCase(GroupName))) Then
+                                        If UserGroup.Contains(LCase(DomainName) + "\" + LCase(GroupName)) Then
                                             AddText(GroupName)
                                             AddDebug(GroupName, True)
                                         End If
@@ -552,7 +552,7 @@ Partial Public Class Loginscript
                                 ' OUGroup must already be filled by getougroup. Part3 is shown
                                 ' once for every matching group.
                                 For Each GroupName As String In OUGroup
-                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(GroupName))) Then
+                                    If UserGroup.Contains(LCase(DomainName) + "\" + LCase(GroupName)) Then
                                         If TestText = "" Then
                                             TestText = "IF User in OU Group = '" & DomainName & "\" & GroupName & "'"
                                         Else
@@ -571,7 +571,7 @@ Partial Public Class Loginscript
                                 ' argsplit(MAXargsplit - 1), and Part2 is not consulted.
                                 If MAXargsplit = 0 Then
                                     TestText = "IF User in Group = '" & DomainName & "\" & Part2 & "'"
-                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(Part2))) Then
+                                    If UserGroup.Contains(LCase(DomainName) + "\" + LCase(Part2)) Then
                                         TestExists = 1
                                         AddText(Part3)
                                     Else
@@ -601,7 +601,7 @@ Partial Public Class Loginscript
                                 AddDebug(Part2, True)
                                 If MAXargsplit = 0 Then
                                     TestText = "IF User in a Group = '" & DomainName & "\" & Part2 & "'"
-                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(Part2))) Then
+                                    If UserGroup.Contains(LCase(DomainName) + "\" + LCase(Part2)) Then
                                         TestExists = 1
                                         AddText(Part3)
                                     Else
@@ -634,7 +634,7 @@ Partial Public Class Loginscript
                                 AddDebug(Part2, True)
                                 If MAXargsplit = 0 Then
                                     TestText = "IF User not in a Group = '" & LCase(DomainName) & "\" & Part2 & "'"
-                                    If UserGroup.Contains((LCase(DomainName) + "\" + LCase(Part2))) = True Then
+                                    If UserGroup.Contains(LCase(DomainName) + "\" + LCase(Part2)) = True Then
                                         TestExists = -1
                                     Else
                                         TestExists = 1
@@ -1826,22 +1826,22 @@ Partial Public Class Loginscript
                                 ResetIF()
 
                             Case Is = "databaseserver"
-                                DatabaseServer = (Part2)
+                                DatabaseServer = Part2
                                 AddDebug("SERVER: " & Part2, True)
                                 ResetIF()
 
                             Case Is = "databasename"
-                                DatabaseName = (Part2)
+                                DatabaseName = Part2
                                 AddDebug("NAME: " & Part2, True)
                                 ResetIF()
 
                             Case Is = "databasetable"
-                                DatabaseTable = (Part2)
+                                DatabaseTable = Part2
                                 AddDebug("TABLE: " & Part2, True)
                                 ResetIF()
 
                             Case Is = "databaseusername"
-                                DatabaseUsername = (Part2)
+                                DatabaseUsername = Part2
                                 AddDebug("USERNAME: " & Part2, True)
                                 ResetIF()
 
@@ -1877,7 +1877,7 @@ Partial Public Class Loginscript
 
                                     Case Is = "server"
                                         If Len(Part2e) > 0 Then
-                                            DatabaseServer = (Part2e)
+                                            DatabaseServer = Part2e
                                             AddDebug("SERVER    :" & Part2e, True)
                                         Else
                                             AddDebug("--> NO ACTION: Missing Command Line Values - FAILED (Server BLANK)", True)
@@ -1886,7 +1886,7 @@ Partial Public Class Loginscript
 
                                     Case Is = "name"
                                         If Len(Part2e) > 0 Then
-                                            DatabaseName = (Part2e)
+                                            DatabaseName = Part2e
                                             AddDebug("NAME      :" & Part2e, True)
                                         Else
                                             AddDebug("--> NO ACTION: Missing Command Line Values - FAILED (Name BLANK)", True)
@@ -1895,7 +1895,7 @@ Partial Public Class Loginscript
 
                                     Case Is = "table"
                                         If Len(Part2e) > 0 Then
-                                            DatabaseTable = (Part2e)
+                                            DatabaseTable = Part2e
                                             AddDebug("TABLE     :" & Part2e, True)
                                         Else
                                             AddDebug("--> NO ACTION: Missing Command Line Values - FAILED (Table BLANK)", True)
@@ -1904,7 +1904,7 @@ Partial Public Class Loginscript
 
                                     Case Is = "username"
                                         If Len(Part2e) > 0 Then
-                                            DatabaseUsername = (Part2e)
+                                            DatabaseUsername = Part2e
                                             AddDebug("USERNAME  :" & Part2e, True)
                                         Else
                                             AddDebug("--> NO ACTION: Missing Command Line Values - FAILED (Username BLANK)", True)

@@ -148,7 +148,7 @@ Partial Public Class Loginscript
             Dim prnport As ManagementClass = New ManagementClass(selectedManagementScope, objectPath, New ObjectGetOptions())
 
             Dim NewObj As ManagementObject = prnport.CreateInstance()
-            NewObj.Properties("Name").Value = "IP_" & IPPort
+            NewObj.Properties("Name").Value = PortName
             NewObj.Properties("Protocol").Value = protocol
             NewObj.Properties("HostAddress").Value = IPPort
 
@@ -159,7 +159,7 @@ Partial Public Class Loginscript
                 NewObj.Properties("Queue").Value = Queue
             End If
             Try
-                Dim path As ManagementPath = NewObj.Put()
+                NewObj.Put()
             Catch ex As Exception
                 AddDebug("--> ERROR: '" & ex.Message & "' Creating Printer Port " & PortName, True)
                 ' A failed Put returns before the success message is logged.

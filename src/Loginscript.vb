@@ -194,15 +194,15 @@ Partial Public Class Loginscript
         End If
         Heading.AutoSize = False
         Heading.Height = 25
-        Heading.Left = 5
-        Heading.Top = 5
-        ' There is a 5 px margin on each side, so the width is reduced by 10.
-        Heading.Width = Me.Width - 10
+        Heading.Left = LoginBorder
+        Heading.Top = LoginBorder
+        ' There is a LoginBorder margin on each side, so the width is reduced by two of them.
+        Heading.Width = Me.Width - 2 * LoginBorder
         Heading.Enabled = False
-        ScriptText.Left = 5
-        ScriptText.Top = 5 + Heading.Height
-        ScriptText.Height = Me.Height - 10 - Heading.Height
-        ScriptText.Width = Me.Width - 10
+        ScriptText.Left = LoginBorder
+        ScriptText.Top = LoginBorder + Heading.Height
+        ScriptText.Height = Me.Height - 2 * LoginBorder - Heading.Height
+        ScriptText.Width = Me.Width - 2 * LoginBorder
         ScriptText.Enabled = False
         o = Regex.Split(AppVersion, "(\d+\.\d+)")
         If o.Count() > 1 Then

@@ -9,7 +9,6 @@ Imports System.Text
 Imports System.Diagnostics
 Imports System.Security
 Imports System.Management
-Imports systemcheck = System.Diagnostics
 Imports VB = Microsoft.VisualBasic
 Imports System.IO.Compression
 Imports System.Drawing.Printing

@@ -21,7 +21,6 @@ Imports System.Data.OleDb
 Imports System.Text.Encoding
 Imports System.Xml.XPath
 Imports System.Reflection
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement.DatePicker
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports System.Windows.Forms
 

@@ -144,7 +144,7 @@ Partial Public Class Loginscript
                         If Len(Trim(line)) > 0 Then
                             ' Banner lines from the script host are dropped from the result, but
                             ' they were still logged above.
-                            If InStr(line, "Windows Script Host Version", ) = 0 And InStr(line, "Microsoft Corporation", ) = 0 Then
+                            If InStr(line, "Windows Script Host Version") = 0 And InStr(line, "Microsoft Corporation") = 0 Then
                                 ' The result joins the trimmed non-blank lines with vbNewLine, so
                                 ' output "  a", "", "b " gives "a" & vbNewLine & "b".
                                 If Len(RunFileResult) > 0 Then
@@ -647,8 +647,8 @@ Partial Public Class Loginscript
                 Dim groupsEO As System.DirectoryServices.SearchResultCollection = ADSearcher.FindAll()
                 For Each group As System.DirectoryServices.SearchResult In groupsEO
                     If Not group.GetDirectoryEntry.Properties("name").Value Is Nothing Then
-                        ' The name attribute is kept as is; its case is lowered later in
-                        ' Check2ndlevelGroups.
+                        ' The name attribute is kept as is; the callers lower its case when they
+                        ' compare it with UserGroup.
                         result.Add(group.GetDirectoryEntry.Properties("name").Value.ToString)
                     End If
                 Next

@@ -283,6 +283,14 @@ Partial Public Class Loginscript
         Return bReturn
     End Function
 
+    ''' <summary>
+    ''' The encoding a file read as fileEncoding is written back in: UTF-8 without a BOM, or UTF-16.
+    ''' </summary>
+    Private Function WriteEncoding(ByVal fileEncoding As String) As System.Text.Encoding
+        If fileEncoding = "UTF-8" Or fileEncoding = "ASCII" Then Return New System.Text.UTF8Encoding(False)
+        Return System.Text.Encoding.Unicode
+    End Function
+
     Public Function AddToFile(ByVal strFileName As String, ByVal strFindText As String, ByVal strAddText As String, ByVal Action As String) As Boolean
         Dim bReturn As Boolean = False
         Dim pos As Integer
@@ -351,7 +359,7 @@ Partial Public Class Loginscript
                     ' The file is written back in the encoding it was read with.
                     If bReturn Then
                         Try
-                            System.IO.File.WriteAllText(strFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
+                            System.IO.File.WriteAllText(strFileName, filedata, WriteEncoding(fileEncoding))
                         Catch ex As Exception
                             AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
                         End Try
@@ -411,7 +419,7 @@ Partial Public Class Loginscript
                 Try
                     ' The file is written back in the encoding it was read with: UTF-8 without a
                     ' BOM, or UTF-16.
-                    System.IO.File.WriteAllText(strFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
+                    System.IO.File.WriteAllText(strFileName, filedata, WriteEncoding(fileEncoding))
                 Catch ex As Exception
                     AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
                 End Try
@@ -439,7 +447,7 @@ Partial Public Class Loginscript
             ' empty or unreadable source writes nothing and returns False.
             filedata = PartEnvVar(filedata)
             Try
-                System.IO.File.WriteAllText(strNewFileName, filedata, If(fileEncoding = "UTF-8" Or fileEncoding = "ASCII", New System.Text.UTF8Encoding(False), System.Text.Encoding.Unicode))
+                System.IO.File.WriteAllText(strNewFileName, filedata, WriteEncoding(fileEncoding))
                 bReturn = True
             Catch ex As Exception
                 AddDebug("--> ERROR: " & ex.Message & " - FAILED", True)
